@@ -1,9 +1,9 @@
 using AutoMapper.Mappers;
-using Evvetia.Common.Configurations;
-using Evvetia.Common.Infrastructure.Enums;
-using Evvetia.Crypto.Interfaces;
-using Evvetia.Crypto.Interfaces.Entities;
-using Evvetia.ValidationMessage.Enums;
+using Kim.Common.Configurations;
+using Kim.Common.Infrastructure.Enums;
+using Kim.Crypto.Interfaces;
+using Kim.Crypto.Interfaces.Entities;
+using Kim.ValidationMessage.Enums;
 using Prism.Services.Dialogs;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Interfaces;
@@ -34,7 +34,7 @@ namespace Scanner.UI.Dialogs.ViewModels
         private readonly IDialogService _dialogService;
         private readonly IExamService _examService;
         private readonly ICryptoService _cryptoService;
-        private readonly Evvetia.Crypto.UI.LogInFormService _logInFormService;
+        private readonly Kim.Crypto.UI.LogInFormService _logInFormService;
         private readonly IReportService _reportService;
         public ClosedExamAccessView Resource { get => GetValue(() => Resource); set => SetValue(() => Resource, value); }
         public override string Title => "Доступ к экзамену ограничен";
@@ -44,7 +44,7 @@ namespace Scanner.UI.Dialogs.ViewModels
         public CheckItem TokenCheckResult { get => GetValue(() => TokenCheckResult); set => SetValue(() => TokenCheckResult, value); }
 
         public ClosedExamAccessViewModel(ClosedExamAccessView resource, EndExamView endExamResource, IConfigurationService configurationService, 
-            IDialogService dialogService, IExamService examService, ICryptoService cryptoService, Evvetia.Crypto.UI.LogInFormService logInFormService, IReportService reportService)
+            IDialogService dialogService, IExamService examService, ICryptoService cryptoService, Kim.Crypto.UI.LogInFormService logInFormService, IReportService reportService)
         {
             Resource = resource;
             _endExamResource = endExamResource;

@@ -1,5 +1,5 @@
-using Evvetia.Common.Configurations;
-using Evvetia.Common.Infrastructure.Enums;
+using Kim.Common.Configurations;
+using Kim.Common.Infrastructure.Enums;
 using Prism.Services.Dialogs;
 using Scanner.Engine.Core;
 using Scanner.Engine.Interfaces;
@@ -8,7 +8,7 @@ using System;
 using System.Linq;
 using System.Security.Policy;
 using System.Windows.Input;
-using Evvetia.Common.Infrastructure;
+using Kim.Common.Infrastructure;
 using Scanner.UI.Core;
 using WpfUtils.Base;
 using WpfUtils.Helpers;

@@ -11,7 +11,7 @@ using System.Diagnostics;
 using System.Linq;
 using System.Windows;
 using System.Windows.Input;
-using Evvetia.Common.Infrastructure;
+using Kim.Common.Infrastructure;
 using WpfUtils.Base;
 using WpfUtils.Helpers;
 

@@ -1,8 +1,8 @@
-using Evvetia.Common.Infrastructure.Enums.Common;
-using Evvetia.Crypto.Interfaces.Entities;
-using Evvetia.Crypto.UI;
-using Evvetia.Extension;
-using Evvetia.ValidationMessage.Enums;
+using Kim.Common.Infrastructure.Enums.Common;
+using Kim.Crypto.Interfaces.Entities;
+using Kim.Crypto.UI;
+using Kim.Extension;
+using Kim.ValidationMessage.Enums;
 using Prism.Regions;
 using Prism.Services.Dialogs;
 using Scanner.Engine.Core;

@@ -1,5 +1,5 @@
 using AutoMapper;
-using Evvetia.ValidationMessage.Enums;
+using Kim.ValidationMessage.Enums;
 using Microsoft.WindowsAPICodePack.Dialogs;
 using Prism.Regions;
 using Scanner.Engine.Core;
@@ -49,7 +49,7 @@ namespace Scanner.UI.Wizard.ViewModels
     using dto = global::Scanner.Engine.Dto;
     using Prism.Services.Dialogs;
     using Scanner.Engine.Dto.TestScans;
-    using Evvetia.ValidationMessage.Enums;
+    using Kim.ValidationMessage.Enums;
     using dtoEventArgs = Scanner.UI.Wizard.ViewModels.EventArgs;
     using Scanner.Engine.Core;
     using global::Scanner.Engine.Dto.Thumbnails.Generator;

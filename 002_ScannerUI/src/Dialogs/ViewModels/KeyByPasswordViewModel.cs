@@ -15,8 +15,8 @@ namespace Scanner.UI.Dialogs.ViewModels
     using System.Windows.Controls;
     using System.Windows.Data;
     using System.Windows.Input;
-    using WpfUtils.Base;
-    using WpfUtils.Helpers;
+    using global::WpfUtils.Base;
+    using global::WpfUtils.Helpers;
 
     /// <summary>
     /// Enters a key password across seven fields, checks it, and adds, deletes or saves passwords

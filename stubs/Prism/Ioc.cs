@@ -3,7 +3,6 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.Concurrent;
-using System.Linq;
 using System.Windows;
 using CommonServiceLocator;
 using Unity;

@@ -1,0 +1,31 @@
+using System;
+using Kim.Common.Infrastructure.Enums;
+
+namespace Scanner.Engine.Dto
+{
+    /// <summary>
+    /// One scanned page of a room.
+    /// </summary>
+    public class Scan
+    {
+        public Guid Id { get; set; }
+
+        public Guid AuditoryId { get; set; }
+
+        public int BlankNumber { get; set; }
+
+        public BlankBarcodeType BlankType { get; set; }
+
+        public FormStationCodes BlankSubType { get; set; }
+
+        public int SubjectCode { get; set; }
+
+        public BadFormatType BadFormat { get; set; }
+
+        public string Attention { get; set; }
+
+        public string Comment { get; set; }
+
+        public ScanImage Image { get; set; }
+    }
+}

@@ -1,0 +1,10 @@
+using System.Collections.Generic;
+using Scanner.Engine.Dto;
+
+namespace Scanner.Engine.Interfaces
+{
+    public interface INotificationService
+    {
+        IEnumerable<NotificationItem> GetNotifications(Auditory auditory, Subject subject);
+    }
+}

@@ -25,7 +25,14 @@ namespace Scanner.Engine.ExamService
 
         public Task<Station> GetStationAsync() => Read(s => s.Station);
 
-        public Task<Station> SaveStationAsync(Station station) => Change(s => s.Station = station);
+        /// <summary>
+        /// Only a station that is not stored yet may have its region changed.
+        /// </summary>
+        public Task<Station> SaveStationAsync(Station station) => Change(s =>
+        {
+            station.CanChangeRegion = false;
+            return s.Station = station;
+        });
 
         public Task<Token> GetTokenAsync() => Read(s => s.Token);
 

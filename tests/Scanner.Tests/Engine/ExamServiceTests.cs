@@ -18,12 +18,13 @@ namespace Scanner.Tests.Engine
 		public async Task StationAndTokenAreKeptInTheDataFolder()
 		{
 			await _service.SaveTokenAsync(new Token { RegNumber = "R1", RegionCode = 77, StationCode = 1234, Pfx = new byte[] { 1, 2 } });
-			await _service.SaveStationAsync(new Station { Region = 77, Ppe = 1234 });
+			await _service.SaveStationAsync(new Station { Region = 77, Ppe = 1234, CanChangeRegion = true });
 
 			var again = new Scanner.Engine.ExamService.ExamService(new Scanner.Engine.Core.Serializer.DataStore(Store.Folder));
-			Assert.Equal(1234, (await again.GetStationAsync()).Ppe);
+			var station = await again.GetStationAsync();
+			Assert.True(station.Ppe == 1234 && !station.CanChangeRegion);
 			Assert.Equal(new byte[] { 1, 2 }, (await again.GetTokenAsync()).Pfx);
-			Assert.Equal("Уведомления_77_1234_20270527_01.pdf", again.GetExportNotificationReportFileName(await again.GetStationAsync(), Exam));
+			Assert.Equal("Уведомления_77_1234_20270527_01.pdf", again.GetExportNotificationReportFileName(station, Exam));
 		}
 
 		[Fact]

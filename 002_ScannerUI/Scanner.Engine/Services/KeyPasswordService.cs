@@ -27,7 +27,9 @@ namespace Scanner.Engine.Services
 
         public Task SetPassword(DateTime examDate, string password) => Task.FromResult(_store.Change(s =>
         {
-            int.TryParse(password.Substring(2, 2), out var subjectCode);
+            var subjectCode = 0;
+            if (password.Length >= 4)
+                int.TryParse(password.Substring(2, 2), out subjectCode);
             var dto = new KeyPasswordDto { Id = Guid.NewGuid(), ExamDate = examDate.Date, SubjectCode = subjectCode, Password = password.ToUpper() };
             s.Passwords.Add(dto);
             return dto;

@@ -5,7 +5,7 @@ Public Class WmiInstances
 	''' Keeps each instance set referenced for as long as this object lives.
 	''' </summary>
 	Private CommInstances As New List(Of Object)
-	Public Sub New(ByVal TheStore As BelviRo.OmniStore.Store)
+	Public Sub New(ByVal TheStore As CoveUtil.OmniStore.Store)
 		' Pairs stored DiskInfo objects with the Disks WMI class.
 		CommInstances.Add(New CommInstances(Of ScannerComm.Info.DiskInfo, Info.Disks)(TheStore))
 	End Sub

@@ -7,7 +7,7 @@ using System.Reflection;
 
 namespace CoveUtil
 {
-	internal sealed class WeakHandlers<TArgs>
+	public sealed class WeakHandlers<TArgs>
 	{
 		readonly List<(WeakReference Target, MethodInfo Method, Delegate Static)> Handlers = new List<(WeakReference, MethodInfo, Delegate)>();
 

@@ -11,6 +11,23 @@ namespace ScannerComm.Info.Settings
 		public bool IsTemperatureInFahrenheit { get; set; }
 		/// <summary>A disk above this temperature is hot.</summary>
 		public double HotTemperatureC { get; set; } = 50;
+		/// <summary>The device profile chosen at first run; None until one is.</summary>
+		public DeviceProfiles SelectedProfile { get; set; }
+
+		public void UpdateSettings(DeviceProfiles profile) => SelectedProfile = profile;
+
+		public enum DeviceProfiles { None, Default, Tablet, Laptop, Desktop, Server }
+	}
+
+	/// <summary>The cloud settings: the S.M.A.R.T. interpretation service and the opt-in to submit disk data.</summary>
+	[Serializable]
+	public class Cloud : IStorable
+	{
+		public bool Enabled { get; set; }
+		public bool SubmitDiskData { get; set; }
+		public bool BitFlockEulaAccepted { get; set; }
+		/// <summary>The ID the interpretation service gave the submitted data; null until it has given one.</summary>
+		public string BitFlockUid { get; set; }
 	}
 
 	[Serializable]

@@ -18,6 +18,11 @@ namespace ScannerComm.Info
 		/// <summary>The drive's own failure prediction (S.M.A.R.T. status).</summary>
 		public bool PredictFailure { get; set; }
 		public List<SmartAttributeThresholdPair> Attributes { get; set; } = new List<SmartAttributeThresholdPair>();
+		/// <summary>The drive's SCT temperature history (°C, oldest first, -128: no valid sample), one sample per interval.</summary>
+		public short[] SctTemperatureHistory { get; set; }
+		public int SctSampleIntervalMinutes { get; set; }
+		/// <summary>When the newest sample was taken; null when unknown.</summary>
+		public DateTime? SctHistoryTime { get; set; }
 
 		/// <summary>The attributes, judged with the given interpretation and disk settings (either may be null).</summary>
 		public IEnumerable<SmartAttributeThresholdPair> GetAttributes(SmartMeanings meanings, Settings.Disk settings) =>

@@ -21,7 +21,7 @@ Public Class DisksTests
         Smart.Attributes.Add(Attr(194, 0, 100, &H1_0000_2A, 0))   ' 42 °C in the low byte
         Smart.Attributes.Add(Attr(5, 1, 100, 8, 10))               ' 8 reallocated sectors
         Smart.Attributes.Add(Attr(1, 1, 6, 0, 6))                  ' pre-failure, at its threshold
-        Store.Add(New Scanner With {.IsTemperatureInFahrenheit = True, .HotTemperatureC = 40})
+        Store.Add(New Settings.Scanner With {.IsTemperatureInFahrenheit = True, .HotTemperatureC = 40})
         Store.Add(Disk)
         Store.Add(Smart, Disk)
         Store.Add(New SmartMeanings With {.Attributes = {New SmartMeaning With {.AttributeId = 5, .WarnAboveRaw = 0}}.ToList}, Smart)

@@ -4,7 +4,7 @@ using System.Linq;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System.ComponentModel;
-using BelviRo;
+using CoveUtil;
 using System.Collections;
 
 using ScannerComm;

@@ -3,11 +3,13 @@ using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
 using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
 using Telerik.Windows.Controls;
 using ScannerComm.Info.Settings;
 
 namespace ScannerDashboardTab.UI
 {
+    using Scanner = ScannerComm.Info.Settings.Scanner;
     /// <summary>
     /// Interaction logic for InitialSettings.xaml
     /// </summary>
@@ -102,7 +104,7 @@ namespace ScannerDashboardTab.UI
             Settings.UpdateSettings(SelectedProfile);
             try
             {
-                ScannerComm.Comm1 comm = ScannerComm.Comm1.Create();
+                ScannerComm.Comm comm = ScannerComm.Comm.Create();
                 comm.SaveScannerSettings(Settings);
             }
             catch (Exception ex)

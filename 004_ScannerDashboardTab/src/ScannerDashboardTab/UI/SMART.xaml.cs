@@ -391,7 +391,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 				// This replaces the whole ignore list, so earlier ignores for attributes that do
 				// not match now are dropped.
 				DiskSettings.SmartWarningIgnores = SmartWarningIgnores.ToArray();
-                ScannerComm.Comm1.Create().SaveDiskSettings(DiskDataInfo.DeviceId, DiskSettings);
+                ScannerComm.Comm.Create().SaveDiskSettings(DiskDataInfo.DeviceId, DiskSettings);
 				Main.UpdateStore(true, false);
 
 			} catch (Exception ex) {
@@ -411,7 +411,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 				var DiskSettings = DiskDataInfo.DiskSettings;
 				// Null clears every stored ignore, so all warnings for this disk come back.
 				DiskSettings.SmartWarningIgnores = null;
-				ScannerComm.Comm1.Create().SaveDiskSettings(DiskDataInfo.DeviceId, DiskSettings);
+				ScannerComm.Comm.Create().SaveDiskSettings(DiskDataInfo.DeviceId, DiskSettings);
 				Main.UpdateStore(true, false);
 
 			} catch (Exception ex) {
@@ -428,7 +428,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 			var DiskDataInfo = (DiskDataInfo) DataContext;
 
 			try {
-				ScannerComm.Comm1.Create().UpdateSmartMeaning(DiskDataInfo.DeviceId);
+				ScannerComm.Comm.Create().UpdateSmartMeaning(DiskDataInfo.DeviceId);
 				Main.UpdateStore(true, false);
 
 			} catch (Exception ex) {
@@ -465,7 +465,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 				CloudSettings.BitFlockUid = null;
 
 				try {
-					ScannerComm.Comm1.Create().SetCloudSettings(CloudSettings);
+					ScannerComm.Comm.Create().SetCloudSettings(CloudSettings);
 					Main.UpdateStore(true, false);
 
 				} catch (Exception ex) {
@@ -558,7 +558,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 		{
 			CloudSettings.SubmitDiskData = true;
 			try {
-				ScannerComm.Comm1.Create().SetCloudSettings(CloudSettings);
+				ScannerComm.Comm.Create().SetCloudSettings(CloudSettings);
 				Main.UpdateStore(true, false);
 
 			} catch (Exception ex) {

@@ -9,9 +9,9 @@ using ScannerDashboardTab.DataInfo;
 namespace ScannerDashboardTab.UI
 {
 	/// <summary>
-	/// The dashboard tab: starts the disk service client (Main), shows the service's state and the
-	/// disks, opens the S.M.A.R.T. window of the chosen disk, and asks for a device profile while
-	/// none is chosen.
+	/// The dashboard tab: starts the disk service client (Main), shows the service's state and, once
+	/// it runs licensed, the disks, opens the S.M.A.R.T. window of the chosen disk, and asks for a
+	/// device profile while none is chosen.
 	/// </summary>
 	public partial class ScannerTab : UserControl
 	{
@@ -25,7 +25,7 @@ namespace ScannerDashboardTab.UI
 			if (System.Windows.Application.Current == null) new Application();
 			InitializeComponent();
 			Resources.MergedDictionaries.Add(Helpers.Themes.Current);
-			PanelService.DataContext = new ServiceConnectionDataInfo(Main.Store);
+			DataContext = new ServiceConnectionDataInfo(Main.Store);
 			Disks.Changed += (s, e) => Dispatcher.BeginInvoke(new Action(ShowDisks));
 			ScannerSettings.Changed += (s, e) => Dispatcher.BeginInvoke(new Action(AskProfile));
 			Main.Start();

@@ -26,6 +26,16 @@ namespace Scanner.Engine.Dto
 
         public string Comment { get; set; }
 
+        /// <summary>
+        /// The barcode read from the blank; the blanks of one participant's set share it.
+        /// </summary>
+        public string Barcode { get; set; }
+
+        /// <summary>
+        /// The room code read from the page, 0 when none was read.
+        /// </summary>
+        public int AuditoryCode { get; set; }
+
         public ScanImage Image { get; set; }
     }
 }

@@ -1,3 +1,5 @@
+using System.Collections.Generic;
+
 namespace Scanner.Engine.Dto
 {
     /// <summary>
@@ -12,5 +14,15 @@ namespace Scanner.Engine.Dto
         public bool JournalsLoaded => JournalsLoadedCount > 0;
 
         public int JournalsLoadedCount { get; set; }
+
+        /// <summary>
+        /// The rooms of the loaded key; null for a key by password, which names none.
+        /// </summary>
+        public List<int> KeyAuditories { get; set; }
+
+        /// <summary>
+        /// The print stations whose journals are loaded.
+        /// </summary>
+        public List<string> PrintStations { get; set; } = new List<string>();
     }
 }

@@ -15,6 +15,8 @@ namespace Scanner.Engine.Core.Serializer
 
         public CertPackage CertPackage { get; set; }
 
+        public Dbo2State Dbo2 { get; set; } = new Dbo2State();
+
         public List<ExamView> Exams { get; set; } = new List<ExamView>();
 
         public List<Dto.Auditory> Auditories { get; set; } = new List<Dto.Auditory>();

@@ -1,0 +1,142 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
+using System.Linq;
+using System.Runtime.InteropServices;
+using System.Threading.Tasks;
+using BitMiracle.LibTiff.Classic;
+using System.Windows;
+using Data.Transfer.Enities;
+using Microsoft.WindowsAPICodePack.Dialogs;
+using Prism.Services.Dialogs;
+using Scanner.Engine.Core.Serializer;
+using Scanner.Engine.Dto;
+using Scanner.Engine.Interfaces;
+
+namespace Scanner.Engine.Services
+{
+    /// <summary>
+    /// Exports the scanned rooms of an exam as a data package (*.bnk), and the test scan as a
+    /// TIFF of pages.
+    /// </summary>
+    public class ExportService : IExportService
+    {
+        private readonly DataStore _store;
+        private readonly IDataPackageSerialiser _serialiser;
+
+        public ExportService(DataStore store, IDataPackageSerialiser serialiser)
+        {
+            _store = store;
+            _serialiser = serialiser;
+        }
+
+        /// <summary>
+        /// The exam's folder in the folder that the user picks.
+        /// </summary>
+        public string ExportResultFile(int region, int ppe, DateTime examDate)
+        {
+            using (var dlg = new CommonOpenFileDialog { IsFolderPicker = true, Title = "Папка для экспорта результатов" })
+            {
+                if (dlg.ShowDialog(Application.Current?.MainWindow) != CommonFileDialogResult.Ok)
+                    return null;
+                return Directory.CreateDirectory(Path.Combine(dlg.FileName, $"{region:00}_{ppe:0000}_{examDate:yyyyMMdd}")).FullName;
+            }
+        }
+
+        /// <summary>
+        /// Writes the package of the rooms with their scans in order, and marks the rooms exported.
+        /// </summary>
+        public Task CreateCommonFileForExport(ExportParams parameters)
+        {
+            var codes = parameters.Auditories.Select(a => a.Code).ToList();
+            var exam = parameters.Exam;
+            var package = _store.Change(s =>
+            {
+                var rooms = s.Auditories.Where(a => a.ExamId == exam.Id && codes.Contains(a.Code)).OrderBy(a => a.Code).ToList();
+                rooms.ForEach(a => a.ExportDateTime = DateTime.Now);
+                return new DataPackage
+                {
+                    RegionCode = parameters.Station.Region ?? 0,
+                    StationCode = parameters.Station.Ppe ?? 0,
+                    ExamDate = exam.ExamDate.ToString("dd.MM.yyyy"),
+                    SubjectCode = exam.Subject.Code,
+                    File = TypeFile.Archive,
+                    Auditorium = rooms.Select(a => new AuditoryPackage
+                    {
+                        AuditoryCode = a.Code,
+                        ScanDocuments = s.Scans.Where(scan => scan.AuditoryId == a.Id).OrderBy(scan => scan.BlankNumber)
+                            .Select(scan => new ScanDocument { DocType = scan.BlankType, Image = scan.Image?.Data }).ToList()
+                    }).ToList()
+                };
+            });
+            var file = Path.Combine(parameters.Path, $"{package.RegionCode:00}_{package.StationCode:0000}_{exam.ExamDate:yyyyMMdd}_{exam.Subject.Code:00}_{DateTime.Now:HHmmss}.bnk");
+            using (var stream = File.Create(file))
+                _serialiser.Write(package, stream);
+            return Task.CompletedTask;
+        }
+
+        public Task DeleteOldFiles(IEnumerable<string> files)
+        {
+            foreach (var file in files)
+                File.Delete(file);
+            return Task.CompletedTask;
+        }
+
+        /// <summary>
+        /// Shows the summary's text; old packages of the rooms are deleted after the export.
+        /// </summary>
+        public bool ShowSummary(DialogParameters parameters)
+        {
+            var text = $"{parameters.GetValue<object>("summary")}";
+            if (parameters.GetValue<bool>("hasOldFiles"))
+                text += "\r\n\r\nРанее выгруженные файлы этих аудиторий в папке будут удалены.";
+            return MessageBox.Show(Application.Current?.MainWindow, text + "\r\n\r\nПродолжить экспорт?", "Экспорт данных",
+                MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes;
+        }
+
+        public string TestPackageFileName(Station station, ExamView exam, int auditoryCount, int worksCount) =>
+            $"Тест_{station.Region:00}_{station.Ppe:0000}_{exam.ExamDate:yyyyMMdd}_{exam.Subject.Code:00}_{auditoryCount}_{worksCount}.tiff";
+
+        /// <summary>
+        /// Writes the scans' images as the pages of one TIFF (RGB, LZW).
+        /// </summary>
+        public void SaveTestScanPackage(string file, Station station, ExamView exam, List<Scan> scans)
+        {
+            using (var tiff = Tiff.Open(file, "w"))
+            {
+                for (var page = 0; page < scans.Count; page++)
+                using (var image = new Bitmap(new MemoryStream(scans[page].Image.Data)))
+                {
+                    tiff.SetField(TiffTag.IMAGEWIDTH, image.Width);
+                    tiff.SetField(TiffTag.IMAGELENGTH, image.Height);
+                    tiff.SetField(TiffTag.SAMPLESPERPIXEL, 3);
+                    tiff.SetField(TiffTag.BITSPERSAMPLE, 8);
+                    tiff.SetField(TiffTag.PHOTOMETRIC, Photometric.RGB);
+                    tiff.SetField(TiffTag.PLANARCONFIG, PlanarConfig.CONTIG);
+                    tiff.SetField(TiffTag.COMPRESSION, Compression.LZW);
+                    tiff.SetField(TiffTag.ROWSPERSTRIP, image.Height);
+                    tiff.SetField(TiffTag.SUBFILETYPE, FileType.PAGE);
+                    tiff.SetField(TiffTag.PAGENUMBER, page, scans.Count);
+                    tiff.SetField(TiffTag.IMAGEDESCRIPTION, $"{station.Region:00} {station.Ppe:0000} {exam.ExamDate:dd.MM.yyyy} {exam.Subject.Code:00}");
+                    var bits = image.LockBits(new Rectangle(0, 0, image.Width, image.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
+                    var row = new byte[image.Width * 3];
+                    for (var y = 0; y < image.Height; y++)
+                    {
+                        Marshal.Copy(bits.Scan0 + y * bits.Stride, row, 0, row.Length);
+                        for (var x = 0; x < row.Length; x += 3)
+                        {
+                            var blue = row[x];
+                            row[x] = row[x + 2];
+                            row[x + 2] = blue;
+                        }
+                        tiff.WriteScanline(row, y);
+                    }
+                    image.UnlockBits(bits);
+                    tiff.WriteDirectory();
+                }
+            }
+        }
+    }
+}

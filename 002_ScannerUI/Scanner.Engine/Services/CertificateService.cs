@@ -30,10 +30,7 @@ namespace Scanner.Engine.Services
         public CertPackage Save(string fileName, Station station)
         {
             var data = File.ReadAllBytes(fileName);
-            var certificates = new X509Certificate2Collection();
-            certificates.Import(data);
-            if (certificates.Count == 0)
-                throw new CryptographicException("Файл не содержит сертификатов.");
+            var certificates = Certificates(data);
             var package = new CertPackage
             {
                 FileName = Path.GetFileName(fileName),
@@ -43,6 +40,15 @@ namespace Scanner.Engine.Services
             if (package.ValidTo < DateTime.Now)
                 throw new CertificatePackageExpiredException($"Срок действия пакета сертификатов {package.FileName} истёк {package.ValidTo:dd.MM.yyyy}.");
             return _store.Change(s => s.CertPackage = package);
+        }
+
+        internal static X509Certificate2Collection Certificates(byte[] package)
+        {
+            var certificates = new X509Certificate2Collection();
+            certificates.Import(package);
+            if (certificates.Count == 0)
+                throw new CryptographicException("Файл не содержит сертификатов.");
+            return certificates;
         }
 
         public Task Delete(Guid examId) => Task.FromResult(_store.Change(s =>

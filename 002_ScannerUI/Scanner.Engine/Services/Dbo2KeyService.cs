@@ -5,6 +5,7 @@ using System.Threading.Tasks;
 using System.Windows;
 using Kim.Common.Infrastructure.Enums.Common;
 using Microsoft.WindowsAPICodePack.Dialogs;
+using Scanner.Engine.Core;
 using Scanner.Engine.Core.Serializer;
 using Scanner.Engine.Dto;
 
@@ -105,7 +106,7 @@ namespace Scanner.Engine.Services
         /// </summary>
         public void LoadKey(string fileName)
         {
-            var file = SymmetricKeyService.ReadJson<KeyFile>(fileName);
+            var file = ExamFile.Read<KeyFile>(fileName);
             if (file?.Numbers == null)
             {
                 OnError?.Invoke(Dbo2KeyLoadStatus.WrongFormat, fileName);

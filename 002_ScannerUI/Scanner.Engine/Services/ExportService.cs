@@ -5,31 +5,40 @@ using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
+using System.Security.Cryptography.Pkcs;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading.Tasks;
 using BitMiracle.LibTiff.Classic;
 using System.Windows;
 using Data.Transfer.Enities;
+using Kim.Common.Configurations;
 using Microsoft.WindowsAPICodePack.Dialogs;
 using Prism.Services.Dialogs;
 using Scanner.Engine.Core.Serializer;
 using Scanner.Engine.Dto;
+using Scanner.Engine.Exceptions;
 using Scanner.Engine.Interfaces;
 
 namespace Scanner.Engine.Services
 {
     /// <summary>
     /// Exports the scanned rooms of an exam as a data package (*.bnk), and the test scan as a
-    /// TIFF of pages.
+    /// TIFF of pages. With encryption on, each image of the package is enveloped (CMS) for the
+    /// RSA certificates of the certificate package.
     /// </summary>
     public class ExportService : IExportService
     {
+        private const string Rsa = "1.2.840.113549.1.1.1";
+
         private readonly DataStore _store;
         private readonly IDataPackageSerialiser _serialiser;
+        private readonly IConfigurationService _configuration;
 
-        public ExportService(DataStore store, IDataPackageSerialiser serialiser)
+        public ExportService(DataStore store, IDataPackageSerialiser serialiser, IConfigurationService configuration)
         {
             _store = store;
             _serialiser = serialiser;
+            _configuration = configuration;
         }
 
         /// <summary>
@@ -52,6 +61,7 @@ namespace Scanner.Engine.Services
         {
             var codes = parameters.Auditories.Select(a => a.Code).ToList();
             var exam = parameters.Exam;
+            var encrypt = Encryption();
             var package = _store.Change(s =>
             {
                 var rooms = s.Auditories.Where(a => a.ExamId == exam.Id && codes.Contains(a.Code)).OrderBy(a => a.Code).ToList();
@@ -67,7 +77,7 @@ namespace Scanner.Engine.Services
                     {
                         AuditoryCode = a.Code,
                         ScanDocuments = s.Scans.Where(scan => scan.AuditoryId == a.Id).OrderBy(scan => scan.BlankNumber)
-                            .Select(scan => new ScanDocument { DocType = scan.BlankType, Image = scan.Image?.Data }).ToList()
+                            .Select(scan => new ScanDocument { DocType = scan.BlankType, Image = encrypt(scan.Image?.Data ?? new byte[0]) }).ToList()
                     }).ToList()
                 };
             });
@@ -75,6 +85,22 @@ namespace Scanner.Engine.Services
             using (var stream = File.Create(file))
                 _serialiser.Write(package, stream);
             return Task.CompletedTask;
+        }
+
+        private Func<byte[], byte[]> Encryption()
+        {
+            if (_configuration.EncryptionType == EncryptionType.None)
+                return data => data;
+            var package = _store.Read(s => s.CertPackage) ?? throw new InvalidOperationException("Пакет сертификатов РЦОИ не загружен.");
+            var certificates = CertificateService.Certificates(package.Data);
+            if (certificates.Cast<X509Certificate2>().Any(c => c.PublicKey.Oid.Value != Rsa))
+                throw new CertificatePackageKeyAlgoritmException($"Пакет сертификатов {package.FileName} содержит ключи, которыми экспорт не шифрует (нужен RSA).");
+            return data =>
+            {
+                var envelope = new EnvelopedCms(new ContentInfo(data));
+                envelope.Encrypt(new CmsRecipientCollection(SubjectIdentifierType.IssuerAndSerialNumber, certificates));
+                return envelope.Encode();
+            };
         }
 
         public Task DeleteOldFiles(IEnumerable<string> files)

@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using Kim.ValidationMessage.Enums;
+using Scanner.Engine.Core;
 using Scanner.Engine.Core.Serializer;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Interfaces;
@@ -26,11 +27,11 @@ namespace Scanner.Engine.Services
         public Task<LoadPrintJoutnalsResult> LoadJournalAsync(Station station, ExamView exam, List<string> files)
         {
             var result = new LoadPrintJoutnalsResult { TotalFiles = files.Count };
-            var journals = new List<SymmetricKeyService.ExamFile>();
+            var journals = new List<ExamFile>();
             var notUsed = new List<string>();
             foreach (var file in files)
             {
-                var journal = SymmetricKeyService.ReadJson<SymmetricKeyService.ExamFile>(file);
+                var journal = ExamFile.Read<ExamFile>(file);
                 if (journal?.Auditories == null || string.IsNullOrEmpty(journal.PrintStation))
                     result.HasWrongFormat = true;
                 else if (journal.Mismatches(station, exam).Any())

@@ -1,5 +1,4 @@
 using System;
-using System.Threading.Tasks;
 using Printing;
 using Scanner.Engine.Interfaces;
 
@@ -14,7 +13,19 @@ namespace Scanner.Engine.Services
 
         public string[] GetPrinterList() => _spooler.Printers;
 
-        public void PrintPdf(string printer, byte[] pdf, string documentName, Action<bool> done) =>
-            Task.Run(() => _spooler.Print(printer, pdf, documentName)).ContinueWith(t => done(t.Status == TaskStatus.RanToCompletion));
+        public void PrintPdf(string printer, byte[] pdf, string documentName, Action<bool> done)
+        {
+            bool printed;
+            try
+            {
+                _spooler.Print(printer, pdf, documentName);
+                printed = true;
+            }
+            catch (Exception)
+            {
+                printed = false;
+            }
+            done(printed);
+        }
     }
 }

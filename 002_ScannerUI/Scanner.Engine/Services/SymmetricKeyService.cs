@@ -1,11 +1,10 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using Kim.Extension;
 using Kim.ValidationMessage.Enums;
-using Newtonsoft.Json;
+using Scanner.Engine.Core;
 using Scanner.Engine.Core.Serializer;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Interfaces;
@@ -32,7 +31,7 @@ namespace Scanner.Engine.Services
 
         public Task<IEnumerable<CheckItem>> LoadKeyAsync(Station station, ExamView exam, string fileName)
         {
-            var key = ReadJson<ExamFile>(fileName);
+            var key = ExamFile.Read<ExamFile>(fileName);
             if (key?.Auditories == null)
                 return Result(Error("Файл не является ключом доступа к ЭМ."));
             var errors = key.Mismatches(station, exam).Select(m => Error($"Ключ доступа к ЭМ выдан для другого {m}.")).ToArray();
@@ -44,7 +43,7 @@ namespace Scanner.Engine.Services
         /// </summary>
         public Task<IEnumerable<CheckItem>> LoadKeyByPasswordAsync(ExamView exam, BlankSetType blankSetType, string fileName)
         {
-            var passwords = ReadJson<List<KeyPasswordDto>>(fileName);
+            var passwords = ExamFile.Read<List<KeyPasswordDto>>(fileName);
             if (passwords == null)
                 return Result(Error("Файл не является ключом по паролю."));
             var password = passwords.FirstOrDefault(p => p.ExamDate == exam.ExamDate.Date && p.SubjectCode == exam.Subject.Code)?.Password;
@@ -59,21 +58,6 @@ namespace Scanner.Engine.Services
 
         internal static KeyAndJournalsState State(StationState s, Guid examId) =>
             s.KeyStates.TryGetValue(examId, out var state) ? state : s.KeyStates[examId] = new KeyAndJournalsState();
-
-        /// <summary>
-        /// The file as JSON of the type, or null when it holds none.
-        /// </summary>
-        internal static T ReadJson<T>(string fileName) where T : class
-        {
-            try
-            {
-                return JsonConvert.DeserializeObject<T>(File.ReadAllText(fileName), DataStore.Settings);
-            }
-            catch (JsonException)
-            {
-                return null;
-            }
-        }
 
         private Task<IEnumerable<CheckItem>> SetKey(Guid examId, List<int> auditories)
         {
@@ -90,42 +74,5 @@ namespace Scanner.Engine.Services
         private static CheckItem Error(string message) => new CheckItem { Result = CheckRuleResult.Error, Message = message };
 
         private static Task<IEnumerable<CheckItem>> Result(params CheckItem[] items) => Task.FromResult<IEnumerable<CheckItem>>(items);
-
-        /// <summary>
-        /// A file issued for an exam of a station: a key or a print journal.
-        /// </summary>
-        internal class ExamFile
-        {
-            public int RegionCode { get; set; }
-
-            public int StationCode { get; set; }
-
-            public DateTime ExamDate { get; set; }
-
-            public int SubjectCode { get; set; }
-
-            public string PrintStation { get; set; }
-
-            public List<AuditoryPrint> Auditories { get; set; }
-
-            public IEnumerable<string> Mismatches(Station station, ExamView exam)
-            {
-                if (RegionCode != station.Region)
-                    yield return "региона";
-                if (StationCode != station.Ppe)
-                    yield return "ППЭ";
-                if (ExamDate.Date != exam.ExamDate.Date)
-                    yield return "даты экзамена";
-                if (SubjectCode != exam.Subject.Code)
-                    yield return "предмета";
-            }
-        }
-
-        internal class AuditoryPrint
-        {
-            public int Code { get; set; }
-
-            public int Printed { get; set; }
-        }
     }
 }

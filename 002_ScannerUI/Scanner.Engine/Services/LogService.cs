@@ -24,7 +24,7 @@ namespace Scanner.Engine.Services
         {
             try
             {
-                Upload(station);
+                Send(station);
                 MessageBox.Show(owner, "Журнал работы станции отправлен.", "Отправка журнала", MessageBoxButton.OK, MessageBoxImage.Information);
             }
             catch (Exception e)
@@ -36,7 +36,7 @@ namespace Scanner.Engine.Services
         /// <summary>
         /// Returns where the exam server stored the logs.
         /// </summary>
-        public string Upload(Station station)
+        public string Send(Station station)
         {
             var code = $"{station.Region:00}{station.Ppe:0000}";
             return new PdtServiceClient().Upload(code, $"Logs_{code}.zip", ZipLogs());

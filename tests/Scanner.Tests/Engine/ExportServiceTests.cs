@@ -1,8 +1,11 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
+using BitMiracle.LibTiff.Classic;
 using Data.Transfer.Enities;
 using Kim.Common.Infrastructure.Enums;
 using Scanner.Engine.Dto;
@@ -62,6 +65,30 @@ namespace Scanner.Tests.Engine
 			SetPackage(CertificateServiceTests.Valid);
 			await Assert.ThrowsAsync<CertificatePackageKeyAlgoritmException>(() => _service.CreateCommonFileForExport(_parameters));
 			Assert.Empty(Directory.GetFiles(Store.Folder, "*.bnk"));
+		}
+
+		[Fact]
+		public void TheTestScanIsSavedAsOneTiffPageAScan()
+		{
+			byte[] Page(int width)
+			{
+				using (var image = new Bitmap(width, 20))
+				using (var stream = new MemoryStream())
+				{
+					image.Save(stream, ImageFormat.Png);
+					return stream.ToArray();
+				}
+			}
+			var file = Path.Combine(Store.Folder, "test.tiff");
+
+			_service.SaveTestScanPackage(file, _parameters.Station, Exam, new[] { 10, 30 }.Select(w => new Scan { Image = new ScanImage { Data = Page(w) } }).ToList());
+
+			using (var tiff = Tiff.Open(file, "r"))
+			{
+				Assert.Equal(2, tiff.NumberOfDirectories());
+				tiff.SetDirectory(1);
+				Assert.Equal(30, tiff.GetField(TiffTag.IMAGEWIDTH)[0].ToInt());
+			}
 		}
 	}
 }

@@ -8,8 +8,8 @@ using System.Runtime.InteropServices;
 using System.Security.Cryptography.Pkcs;
 using System.Security.Cryptography.X509Certificates;
 using System.Threading.Tasks;
-using BitMiracle.LibTiff.Classic;
 using System.Windows;
+using BitMiracle.LibTiff.Classic;
 using Data.Transfer.Enities;
 using Kim.Common.Configurations;
 using Microsoft.WindowsAPICodePack.Dialogs;
@@ -62,28 +62,25 @@ namespace Scanner.Engine.Services
             var codes = parameters.Auditories.Select(a => a.Code).ToList();
             var exam = parameters.Exam;
             var encrypt = Encryption();
-            var package = _store.Change(s =>
+            Func<StationState, IEnumerable<Auditory>> rooms = s => s.Auditories.Where(a => a.ExamId == exam.Id && codes.Contains(a.Code));
+            var package = _store.Read(s => new DataPackage
             {
-                var rooms = s.Auditories.Where(a => a.ExamId == exam.Id && codes.Contains(a.Code)).OrderBy(a => a.Code).ToList();
-                rooms.ForEach(a => a.ExportDateTime = DateTime.Now);
-                return new DataPackage
+                RegionCode = parameters.Station.Region ?? 0,
+                StationCode = parameters.Station.Ppe ?? 0,
+                ExamDate = exam.ExamDate.ToString("dd.MM.yyyy"),
+                SubjectCode = exam.Subject.Code,
+                File = TypeFile.Archive,
+                Auditorium = rooms(s).OrderBy(a => a.Code).Select(a => new AuditoryPackage
                 {
-                    RegionCode = parameters.Station.Region ?? 0,
-                    StationCode = parameters.Station.Ppe ?? 0,
-                    ExamDate = exam.ExamDate.ToString("dd.MM.yyyy"),
-                    SubjectCode = exam.Subject.Code,
-                    File = TypeFile.Archive,
-                    Auditorium = rooms.Select(a => new AuditoryPackage
-                    {
-                        AuditoryCode = a.Code,
-                        ScanDocuments = s.Scans.Where(scan => scan.AuditoryId == a.Id).OrderBy(scan => scan.BlankNumber)
-                            .Select(scan => new ScanDocument { DocType = scan.BlankType, Image = encrypt(scan.Image?.Data ?? new byte[0]) }).ToList()
-                    }).ToList()
-                };
+                    AuditoryCode = a.Code,
+                    ScanDocuments = s.Scans.Where(scan => scan.AuditoryId == a.Id).OrderBy(scan => scan.BlankNumber)
+                        .Select(scan => new ScanDocument { DocType = scan.BlankType, Image = encrypt(scan.Image?.Data ?? new byte[0]) }).ToList()
+                }).ToList()
             });
             var file = Path.Combine(parameters.Path, $"{package.RegionCode:00}_{package.StationCode:0000}_{exam.ExamDate:yyyyMMdd}_{exam.Subject.Code:00}_{DateTime.Now:HHmmss}.bnk");
             using (var stream = File.Create(file))
                 _serialiser.Write(package, stream);
+            _store.Change(s => rooms(s).Select(a => a.ExportDateTime = DateTime.Now).ToList());
             return Task.CompletedTask;
         }
 

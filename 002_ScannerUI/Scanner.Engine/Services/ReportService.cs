@@ -83,10 +83,10 @@ namespace Scanner.Engine.Services
             _store.Read(s =>
             {
                 report.Line($"Ключ: {Path.GetFileName(s.Dbo2.Key?.FileName) ?? "не загружен"}");
-                foreach (var session in s.Dbo2.Sessions)
+                foreach (var (session, run) in s.Dbo2.Sessions.Select((session, i) => (session, i + 1)))
                 {
                     var numbers = s.Dbo2.Numbers.Where(n => n.SessionId == session.SessionId).ToList();
-                    report.Line("").Line($"Печать {session.SessionId}: {session.Count} экз.");
+                    report.Line("").Line($"Печать №{run}: {session.Count} экз.");
                     foreach (var status in new[] { Dbo2NumberStatus.Success, Dbo2NumberStatus.Reject, Dbo2NumberStatus.Printed })
                         report.Line($"{(status == Dbo2NumberStatus.Success ? "Успешно" : status == Dbo2NumberStatus.Reject ? "Забраковано" : "Без отметки")}: " +
                                     string.Join(", ", numbers.Where(n => n.Status == status).Select(n => n.Number)));

@@ -87,14 +87,35 @@ namespace Scanner.Engine.Utils
             return fileName;
         }
 
+        /// <summary>
+        /// Writes the text, wrapped at spaces to the page's width.
+        /// </summary>
         private PdfReport Line(string text, XFont font)
+        {
+            var width = _graphics.PageSize.Width - 2 * Margin;
+            var line = "";
+            foreach (var word in text.Split(' '))
+            {
+                var longer = line.Length == 0 ? word : line + " " + word;
+                if (line.Length > 0 && _graphics.MeasureString(longer, font).Width > width)
+                {
+                    Write(line, font);
+                    line = word;
+                }
+                else
+                    line = longer;
+            }
+            Write(line, font);
+            return this;
+        }
+
+        private void Write(string text, XFont font)
         {
             var height = font.GetHeight() * 1.2;
             if (_y + height > _graphics.PageSize.Height - Margin)
                 NewPage();
             _graphics.DrawString(text, font, XBrushes.Black, new XRect(Margin, _y, _graphics.PageSize.Width - 2 * Margin, height), XStringFormats.TopLeft);
             _y += height;
-            return this;
         }
 
         /// <summary>

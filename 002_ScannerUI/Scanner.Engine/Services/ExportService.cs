@@ -1,19 +1,16 @@
 using System;
 using System.Collections.Generic;
-using System.Drawing;
-using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
-using System.Runtime.InteropServices;
 using System.Security.Cryptography.Pkcs;
 using System.Security.Cryptography.X509Certificates;
 using System.Threading.Tasks;
 using System.Windows;
-using BitMiracle.LibTiff.Classic;
 using Data.Transfer.Enities;
 using Kim.Common.Configurations;
 using Microsoft.WindowsAPICodePack.Dialogs;
 using Prism.Services.Dialogs;
+using Scanner.Engine.Core.PackageContent;
 using Scanner.Engine.Core.Serializer;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Exceptions;
@@ -122,44 +119,7 @@ namespace Scanner.Engine.Services
         public string TestPackageFileName(Station station, ExamView exam, int auditoryCount, int worksCount) =>
             $"Тест_{station.Region:00}_{station.Ppe:0000}_{exam.ExamDate:yyyyMMdd}_{exam.Subject.Code:00}_{auditoryCount}_{worksCount}.tiff";
 
-        /// <summary>
-        /// Writes the scans' images as the pages of one TIFF (RGB, LZW).
-        /// </summary>
-        public void SaveTestScanPackage(string file, Station station, ExamView exam, List<Scan> scans)
-        {
-            using (var tiff = Tiff.Open(file, "w"))
-            {
-                for (var page = 0; page < scans.Count; page++)
-                using (var image = new Bitmap(new MemoryStream(scans[page].Image.Data)))
-                {
-                    tiff.SetField(TiffTag.IMAGEWIDTH, image.Width);
-                    tiff.SetField(TiffTag.IMAGELENGTH, image.Height);
-                    tiff.SetField(TiffTag.SAMPLESPERPIXEL, 3);
-                    tiff.SetField(TiffTag.BITSPERSAMPLE, 8);
-                    tiff.SetField(TiffTag.PHOTOMETRIC, Photometric.RGB);
-                    tiff.SetField(TiffTag.PLANARCONFIG, PlanarConfig.CONTIG);
-                    tiff.SetField(TiffTag.COMPRESSION, Compression.LZW);
-                    tiff.SetField(TiffTag.ROWSPERSTRIP, image.Height);
-                    tiff.SetField(TiffTag.SUBFILETYPE, FileType.PAGE);
-                    tiff.SetField(TiffTag.PAGENUMBER, page, scans.Count);
-                    tiff.SetField(TiffTag.IMAGEDESCRIPTION, $"{station.Region:00} {station.Ppe:0000} {exam.ExamDate:dd.MM.yyyy} {exam.Subject.Code:00}");
-                    var bits = image.LockBits(new Rectangle(0, 0, image.Width, image.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
-                    var row = new byte[image.Width * 3];
-                    for (var y = 0; y < image.Height; y++)
-                    {
-                        Marshal.Copy(bits.Scan0 + y * bits.Stride, row, 0, row.Length);
-                        for (var x = 0; x < row.Length; x += 3)
-                        {
-                            var blue = row[x];
-                            row[x] = row[x + 2];
-                            row[x + 2] = blue;
-                        }
-                        tiff.WriteScanline(row, y);
-                    }
-                    image.UnlockBits(bits);
-                    tiff.WriteDirectory();
-                }
-            }
-        }
+        public void SaveTestScanPackage(string file, Station station, ExamView exam, List<Scan> scans) =>
+            TestScanPackage.Write(file, $"{station.Region:00} {station.Ppe:0000} {exam.ExamDate:dd.MM.yyyy} {exam.Subject.Code:00}", scans);
     }
 }

@@ -9,6 +9,7 @@ using Scanner.Engine.Core;
 using Scanner.Engine.Core.Auditory;
 using Scanner.Engine.Core.Serializer;
 using Scanner.Engine.Dto;
+using Scanner.Engine.Dto.Thumbnails.Generator;
 using Scanner.Engine.Interfaces;
 
 namespace Scanner.Engine.Services
@@ -124,23 +125,9 @@ namespace Scanner.Engine.Services
 
         public Task<RotationResult> RotateImageRightAsync(ImageRotationArg arg) => Rotate(arg, 90);
 
-        /// <summary>
-        /// A quarter larger, up to the given size.
-        /// </summary>
-        public Size ZoomIn(Size current, Size max = default)
-        {
-            var size = new Size(current.Width * 5 / 4, current.Height * 5 / 4);
-            return max.IsEmpty ? size : new Size(Math.Min(size.Width, max.Width), Math.Min(size.Height, max.Height));
-        }
+        public Size ZoomIn(Size current, Size max = default) => ThumbnailSize.Larger(current, max);
 
-        /// <summary>
-        /// A fifth smaller, down to the given size or the smallest thumbnail.
-        /// </summary>
-        public Size ZoomOut(Size current, Size min = default)
-        {
-            min = min.IsEmpty ? ScanConstants.PreviewSize : min;
-            return new Size(Math.Max(current.Width * 4 / 5, min.Width), Math.Max(current.Height * 4 / 5, min.Height));
-        }
+        public Size ZoomOut(Size current, Size min = default) => ThumbnailSize.Smaller(current, min);
 
         private static List<Scan> StaffOrder(List<Scan> scans) =>
             scans.OrderBy(scan => ScanRules.IsParticipant(scan) ? int.MaxValue : scan.AuditoryCode).ToList();

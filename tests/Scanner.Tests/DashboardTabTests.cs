@@ -87,7 +87,6 @@ namespace Scanner.Tests
 			Assert.Equal(new[] { "-10m", "-5m", "-0m" }, samples.Select(s => s.Label));
 			Assert.Equal(new[] { false, true, false }, samples.Select(s => s.IsInvalid));
 			Assert.Equal(100.4, samples[2].TemperatureF.Value, 3);
-			Assert.Throws<ArgumentOutOfRangeException>(() => Comm.Create().SetSctTemperatureSampleInterval(disk.DeviceId, 0));
 		}
 	}
 

@@ -24,5 +24,10 @@ namespace Scanner.Engine.Dto
         public bool Closed => EndExamReason != null;
 
         public string Info() => $"{ExamDate:dd.MM.yyyy} {Subject?.Code:00} - {SubjectName}";
+
+        /// <summary>
+        /// The exam's part of a file name: region_station_date_subject.
+        /// </summary>
+        public string FileName(Station station) => $"{station.Region:00}_{station.Ppe:0000}_{ExamDate:yyyyMMdd}_{Subject.Code:00}";
     }
 }

@@ -139,7 +139,7 @@ namespace Scanner.Engine.ExamService
             Read(s => s.KeyStates.TryGetValue(exam.Id, out var state) ? state : new KeyAndJournalsState());
 
         public string GetExportNotificationReportFileName(Station station, ExamView exam) =>
-            $"Уведомления_{station.Region:00}_{station.Ppe:0000}_{exam.ExamDate:yyyyMMdd}_{exam.Subject.Code:00}.pdf";
+            $"Уведомления_{exam.FileName(station)}.pdf";
 
         private static IEnumerable<Auditory> Rooms(StationState s, Guid examId) => s.Auditories.Where(a => a.ExamId == examId && !a.IsTest);
 

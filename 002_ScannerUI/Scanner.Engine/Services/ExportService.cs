@@ -117,7 +117,7 @@ namespace Scanner.Engine.Services
         }
 
         public string TestPackageFileName(Station station, ExamView exam, int auditoryCount, int worksCount) =>
-            $"Тест_{station.Region:00}_{station.Ppe:0000}_{exam.ExamDate:yyyyMMdd}_{exam.Subject.Code:00}_{auditoryCount}_{worksCount}.tiff";
+            $"Тест_{exam.FileName(station)}_{auditoryCount}_{worksCount}.tiff";
 
         public void SaveTestScanPackage(string file, Station station, ExamView exam, List<Scan> scans) =>
             TestScanPackage.Write(file, $"{station.Region:00} {station.Ppe:0000} {exam.ExamDate:dd.MM.yyyy} {exam.Subject.Code:00}", scans);

@@ -40,8 +40,8 @@ namespace Scanner.Engine.Services
                     report.Line($"Аудитория {room.Code:0000}: участников {room.ParticipantCount}, изображений {s.Scans.Count(scan => scan.AuditoryId == room.Id)}");
                 return report;
             });
-            File.WriteAllBytes(Path.Combine(driver, $"Журнал_{Name(station, exam)}.zip"), _logService.ZipLogs());
-            return Task.FromResult(report.Save(Path.Combine(driver, $"Протокол_{Name(station, exam)}.pdf")));
+            File.WriteAllBytes(Path.Combine(driver, $"Журнал_{exam.FileName(station)}.zip"), _logService.ZipLogs());
+            return Task.FromResult(report.Save(Path.Combine(driver, $"Протокол_{exam.FileName(station)}.pdf")));
         }
 
         /// <summary>
@@ -57,7 +57,7 @@ namespace Scanner.Engine.Services
                 .Line($"Тестовое сканирование выполнено: {YesNo(check.TestScanCompleted)}")
                 .Line($"Пакет сертификатов загружен: {YesNo(check.CertificatePackageLoaded)}")
                 .Line($"Токен проверен: {YesNo(check.TokenChecked)}")
-                .Save(Path.Combine(driver, $"Протокол_ТГ_{Name(station, exam)}.pdf")));
+                .Save(Path.Combine(driver, $"Протокол_ТГ_{exam.FileName(station)}.pdf")));
         }
 
         public Task BuildExportNotificationReport(Dictionary<Auditory, IEnumerable<NotificationItem>> notifications, string fileName, Subject subject)
@@ -100,8 +100,6 @@ namespace Scanner.Engine.Services
             .Line($"Регион: {station.Region:00}, ППЭ: {station.Ppe:0000}")
             .Line($"Экзамен: {exam.Info()}")
             .Line($"Дата формирования: {DateTime.Now:dd.MM.yyyy HH:mm}");
-
-        private static string Name(Station station, ExamView exam) => $"{station.Region:00}_{station.Ppe:0000}_{exam.ExamDate:yyyyMMdd}_{exam.Subject.Code:00}";
 
         private static string YesNo(bool? value) => value == true ? "да" : "нет";
     }

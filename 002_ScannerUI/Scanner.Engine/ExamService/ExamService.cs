@@ -46,6 +46,13 @@ namespace Scanner.Engine.ExamService
 
         public Task<IEnumerable<ExamView>> GetExamsAsync() => Read(s => s.Exams.AsEnumerable());
 
+        public Task<ExamView> CreateExamAsync(Subject subject, DateTime examDate) => Change(s =>
+        {
+            var exam = new ExamView { Id = Guid.NewGuid(), Subject = subject, ExamDate = examDate };
+            s.Exams.Add(exam);
+            return exam;
+        });
+
         /// <summary>
         /// Removes the exam with its rooms, their scans, its check list and key state.
         /// </summary>

@@ -27,6 +27,8 @@ namespace Scanner.Engine.Interfaces
 
         Task<IEnumerable<ExamView>> GetExamsAsync();
 
+        Task<ExamView> CreateExamAsync(Subject subject, DateTime examDate);
+
         Task DeleteExamAsync(ExamView exam);
 
         Task<ExamView> EndExamAsync(ExamView exam, EndExamReason reason);

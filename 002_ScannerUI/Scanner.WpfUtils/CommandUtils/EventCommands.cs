@@ -20,6 +20,7 @@ namespace Scanner.WpfUtils.CommandUtils
         public static readonly DependencyProperty SelectionChangedProperty = Register("SelectionChanged");
         public static readonly DependencyProperty SelectedItemChangedProperty = Register("SelectedItemChanged");
         public static readonly DependencyProperty SelectedDateChangedProperty = Register("SelectedDateChanged");
+        public static readonly DependencyProperty SelectedProperty = Register("Selected");
 
         public static readonly DependencyProperty CommandParameterProperty =
             DependencyProperty.RegisterAttached("CommandParameter", typeof(object), typeof(EventCommands));
@@ -40,6 +41,8 @@ namespace Scanner.WpfUtils.CommandUtils
         public static void SetSelectedItemChanged(DependencyObject d, ICommand value) => d.SetValue(SelectedItemChangedProperty, value);
         public static ICommand GetSelectedDateChanged(DependencyObject d) => (ICommand) d.GetValue(SelectedDateChangedProperty);
         public static void SetSelectedDateChanged(DependencyObject d, ICommand value) => d.SetValue(SelectedDateChangedProperty, value);
+        public static ICommand GetSelected(DependencyObject d) => (ICommand) d.GetValue(SelectedProperty);
+        public static void SetSelected(DependencyObject d, ICommand value) => d.SetValue(SelectedProperty, value);
         public static object GetCommandParameter(DependencyObject d) => d.GetValue(CommandParameterProperty);
         public static void SetCommandParameter(DependencyObject d, object value) => d.SetValue(CommandParameterProperty, value);
 

@@ -1,0 +1,15 @@
+using System.Windows.Controls;
+
+namespace Scanner.UI.Wizard.Views
+{
+    /// <summary>
+    /// TODO
+    /// </summary>
+    public partial class TechRequirementsView : UserControl
+    {
+        public TechRequirementsView()
+        {
+            InitializeComponent();
+        }
+    }
+}

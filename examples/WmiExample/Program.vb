@@ -1,11 +1,13 @@
 Imports CoveUtil.OmniStore
 Imports ScannerComm.Info
 
-' Does the disk service's part: fills its store, publishes the disks to WMI, then changes one.
+' Does the disk service's part: creates the WMI provider on its store, as the service does before
+' it loads its disks, then adds the disks, which the provider publishes, and changes one.
 ' Publishing needs Windows' WMI and the assembly installed with InstallUtil (ScannerWmi.dll).
 Module Program
     Sub Main()
         Dim Store As New Store
+        Dim Instances As New ScannerWmi.WmiInstances(Store)
         Store.Add(New Settings.Scanner)
         For Index = 0 To 1
             Dim Disk As New DiskInfo With {.DeviceIndex = Index, .Model = "Disk model " & Index, .Size = 500UL << 30, .BytesPerSector = 512UI}
@@ -15,15 +17,14 @@ Module Program
             Store.Add(Smart, Disk)
             Store.Add(New Settings.Disk, Disk)
         Next
+        Console.WriteLine("Added disks 0 and 1; each was published as an instance of class Disks in root\Scanner. Query them with: Get-CimInstance -Namespace root\Scanner -ClassName Disks")
 
-        Dim Instances As New ScannerWmi.WmiInstances(Store)
-        Console.WriteLine("Published class Disks in root\Scanner. Query it with: Get-CimInstance -Namespace root\Scanner -ClassName Disks")
-
-        ' A settings change of disk 0 fires DiskChangedEvent for DeviceIndex 0 about two seconds later.
+        ' The provider fires DiskChangedEvent for DeviceIndex 0 about two seconds after this change.
         Dim FirstDisk = Store.GetFirstObject(Of DiskInfo)(False)
         Dim DiskSettings = Store.GetFirstChild(Of Settings.Disk)(FirstDisk)
         DiskSettings.LocationCase = "Case 1"
         Store.Update(DiskSettings)
+        Console.WriteLine("Changed the settings of disk 0.")
 
         Console.WriteLine("Press Enter to stop.")
         Console.ReadLine()

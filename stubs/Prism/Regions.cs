@@ -1,6 +1,7 @@
 // Stand-in for Prism 7.2 (Prism.Wpf) regions: a ContentControl named as a region shows the registered
 // views that RequestNavigate asks for, reusing a view that says it is the target, and tells
-// INavigationAware views and view models when they are navigated to and from.
+// INavigationAware views and view models when they are navigated to and from. As in Prism, a region
+// whose host has not found its manager yet is looked for again when a navigation asks for it.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -69,6 +70,8 @@ namespace Prism.Regions
         public static readonly DependencyProperty RegionManagerProperty = DependencyProperty.RegisterAttached(
             "RegionManager", typeof(IRegionManager), typeof(RegionManager), new PropertyMetadata(null));
 
+        private static readonly List<WeakReference<ContentControl>> Pending = new List<WeakReference<ContentControl>>();
+
         private readonly IContainerProvider _container;
         private readonly Dictionary<string, Region> _regions = new Dictionary<string, Region>();
 
@@ -96,6 +99,8 @@ namespace Prism.Regions
         {
             var context = new NavigationContext(source, navigationParameters);
             NavigationResult result;
+            if (!_regions.ContainsKey(regionName))
+                AttachPending();
             if (!_regions.TryGetValue(regionName, out var region))
                 result = new NavigationResult(context, new InvalidOperationException($"No region is named '{regionName}'."));
             else
@@ -118,8 +123,14 @@ namespace Prism.Regions
             if (!(element is ContentControl host) || e.NewValue == null)
                 return;
             if (!Attach(host))
+            {
+                Pending.Add(new WeakReference<ContentControl>(host));
                 host.Loaded += (s, a) => Attach(host);
+            }
         }
+
+        private static void AttachPending() =>
+            Pending.RemoveAll(p => !p.TryGetTarget(out var host) || Attach(host));
 
         // The region belongs to the nearest manager set on the element or above it, else to the default one.
         private static bool Attach(ContentControl host)

@@ -1,11 +1,15 @@
 // Stand-in for Telerik UI for WPF (Telerik.Windows.Controls, Telerik.Windows.Controls.Chart):
 // the button and the chart types the dashboard tab uses, under Telerik's XAML namespace. The
-// button is WPF's; the chart holds its axes and series with their data but draws nothing (the
-// chart renderer is not rebuilt).
+// button is WPF's; the chart holds its axes and series with their data and draws each line
+// series as a plain line (no axes, labels or templates: the chart renderer is not rebuilt).
+using System;
 using System.Collections;
 using System.Collections.ObjectModel;
+using System.Linq;
+using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Markup;
+using System.Windows.Media;
 
 [assembly: XmlnsDefinition("http://schemas.telerik.com/2008/xaml/presentation", "Telerik.Windows.Controls")]
 [assembly: XmlnsDefinition("http://schemas.telerik.com/2008/xaml/presentation", "Telerik.Windows.Controls.ChartView")]
@@ -19,9 +23,48 @@ namespace Telerik.Windows.Controls
 	[ContentProperty("Series")]
 	public class RadCartesianChart : Control
 	{
+		public RadCartesianChart() => Series = new SeriesCollection(this);
+
 		public ChartView.CartesianAxis HorizontalAxis { get; set; }
 		public ChartView.CartesianAxis VerticalAxis { get; set; }
-		public Collection<ChartView.ChartSeries> Series { get; } = new Collection<ChartView.ChartSeries>();
+		public Collection<ChartView.ChartSeries> Series { get; }
+
+		/// <summary>
+		/// Draws each line series: one point per item in order across the width, its value, read
+		/// through ValueBinding, up the height between the smallest and the largest value.
+		/// </summary>
+		protected override void OnRender(DrawingContext drawingContext)
+		{
+			foreach (var series in Series.OfType<ChartView.LineSeries>().Where(s => s.ItemsSource != null && s.ValueBinding != null))
+			{
+				var values = series.ItemsSource.Cast<object>()
+					.Select(item => Convert.ToDouble(item.GetType().GetProperty(series.ValueBinding.PropertyName).GetValue(item))).ToList();
+				if (values.Count < 2)
+					continue;
+				double min = values.Min(), range = Math.Max(values.Max() - min, 1);
+				var points = values.Select((v, i) => new Point(i * ActualWidth / (values.Count - 1), ActualHeight - (v - min) / range * ActualHeight)).ToList();
+				var line = new StreamGeometry();
+				using (var context = line.Open())
+				{
+					context.BeginFigure(points[0], false, false);
+					context.PolyLineTo(points.Skip(1).ToList(), true, false);
+				}
+				drawingContext.DrawGeometry(null, new Pen(Foreground, 1.5), line);
+			}
+		}
+
+		private class SeriesCollection : Collection<ChartView.ChartSeries>
+		{
+			private readonly RadCartesianChart _chart;
+
+			public SeriesCollection(RadCartesianChart chart) => _chart = chart;
+
+			protected override void InsertItem(int index, ChartView.ChartSeries item)
+			{
+				item.Chart = _chart;
+				base.InsertItem(index, item);
+			}
+		}
 	}
 }
 
@@ -43,7 +86,22 @@ namespace Telerik.Windows.Controls.ChartView
 
 	public abstract class ChartSeries
 	{
-		public IEnumerable ItemsSource { get; set; }
+		private IEnumerable _itemsSource;
+
+		internal RadCartesianChart Chart { get; set; }
+
+		/// <summary>
+		/// New items redraw the chart.
+		/// </summary>
+		public IEnumerable ItemsSource
+		{
+			get => _itemsSource;
+			set
+			{
+				_itemsSource = value;
+				Chart?.InvalidateVisual();
+			}
+		}
 	}
 
 	public class LineSeries : ChartSeries

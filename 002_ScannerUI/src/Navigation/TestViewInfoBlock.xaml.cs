@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Navigation
 {
     /// <summary>
-    /// TODO
+    /// What to do in the test scan, with a button that opens the folder of test blanks.
     /// </summary>
     public partial class TestViewInfoBlock : UserControl
     {

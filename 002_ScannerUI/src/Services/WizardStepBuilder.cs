@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Windows.Threading;
 using Prism.Ioc;
 using Prism.Regions;
 using Scanner.UI.Base;
@@ -24,10 +23,10 @@ namespace Scanner.UI.Services
         private readonly IContainerProvider _container;
         private readonly IRegionManager _regionManager;
         private readonly ExamInfo _examInfo;
-        private readonly Dispatcher _dispatcher = Dispatcher.CurrentDispatcher;
         private readonly Dictionary<StepBaseViewModel, string> _reachedFrom = new Dictionary<StepBaseViewModel, string>();
         private Dictionary<string, StepBaseViewModel> _steps;
         private StepBaseViewModel _current;
+        private int _navigations;
 
         public WizardStepBuilder(IContainerProvider container, IRegionManager regionManager, ExamInfo examInfo)
         {
@@ -76,28 +75,28 @@ namespace Scanner.UI.Services
         }
 
         /// <summary>
-        /// Navigates once the dispatcher is idle, so that the regions of a view that has just
-        /// loaded exist, and loads the step after its view has loaded.
+        /// Leaves the step, shows the named one and loads it. A step that moves on while it is
+        /// being navigated to is not loaded after the step it moved to.
         /// </summary>
         public void MoveTo(StepBaseViewModel from, string stepName)
         {
             var step = _steps[stepName];
+            var navigation = ++_navigations;
             from?.Leave();
             if (from != null) _reachedFrom[step] = NameOf(from);
             var parameters = new NavigationParameters
             {
                 { "step", step }, { "examinfo", _examInfo }, { "previousStep", from == null ? null : NameOf(from) }
             };
-            Later(() => _regionManager.RequestNavigate(Regions.StepRegion, new Uri(stepName, UriKind.Relative), result =>
+            _regionManager.RequestNavigate(Regions.StepRegion, new Uri(stepName, UriKind.Relative), result =>
             {
                 if (result.Error != null) throw result.Error;
+                if (navigation != _navigations) return;
                 _current = step;
-                Later(step.Enter);
-            }, parameters));
+                step.Enter();
+            }, parameters);
         }
 
         private string NameOf(StepBaseViewModel step) => _steps.First(s => s.Value == step).Key;
-
-        private void Later(Action action) => _dispatcher.BeginInvoke(DispatcherPriority.Background, action);
     }
 }

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The station's name and version.
     /// </summary>
     public partial class AboutView : UserControl
     {

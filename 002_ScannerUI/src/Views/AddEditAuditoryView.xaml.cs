@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The code and participant count of a new or changed room.
     /// </summary>
     public partial class AddEditAuditoryView : UserControl
     {

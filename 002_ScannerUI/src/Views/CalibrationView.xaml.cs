@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Asks to calibrate the scanner again with the staff calibration sheet.
     /// </summary>
     public partial class CalibrationView : UserControl
     {

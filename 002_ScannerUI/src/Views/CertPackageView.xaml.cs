@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Loads, shows and deletes the regional centre's certificate package.
     /// </summary>
     public partial class CertPackageView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Opens a closed exam after the token check and saves its protocol again.
     /// </summary>
     public partial class ClosedExamAccessView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// A message with the buttons the caller passes.
     /// </summary>
     public partial class CustomDialogView : UserControl
     {

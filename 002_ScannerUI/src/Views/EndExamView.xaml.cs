@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Picks the reason the exam ended.
     /// </summary>
     public partial class EndExamView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Shows the help text of the current step.
     /// </summary>
     public partial class HelpView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Confirms whether the printed answer forms came out right or are rejects.
     /// </summary>
     public partial class PrintResultView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The per-room summary of the answer-sheet packages found in a chosen folder.
     /// </summary>
     public partial class RevisionView : UserControl
     {

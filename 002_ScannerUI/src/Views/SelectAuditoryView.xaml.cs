@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The exam's rooms, shown in a scoped region, to pick, add, change or delete one.
     /// </summary>
     public partial class SelectAuditoryView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Picks a sheet type for the selected images.
     /// </summary>
     public partial class SelectBlankTypeView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Picks a removable drive to save to.
     /// </summary>
     public partial class SelectDriverView : UserControl
     {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// Picks the scanner.
     /// </summary>
     public partial class SelectScannerView : UserControl
     {

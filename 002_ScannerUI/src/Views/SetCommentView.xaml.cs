@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The comment on poor-quality images.
     /// </summary>
     public partial class SetCommentView : UserControl
     {

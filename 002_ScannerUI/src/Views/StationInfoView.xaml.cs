@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The station's region and code, and its token when encryption is asymmetric.
     /// </summary>
     public partial class StationInfoView : UserControl
     {

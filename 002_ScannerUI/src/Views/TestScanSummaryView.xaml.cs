@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The remarks of the test scan and whether it can be completed.
     /// </summary>
     public partial class TestScanSummaryView : UserControl
     {

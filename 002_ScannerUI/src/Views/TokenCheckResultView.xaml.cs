@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Views
 {
     /// <summary>
-    /// TODO
+    /// The result of a token check with the token and certificate details.
     /// </summary>
     public partial class TokenCheckResultView : UserControl
     {

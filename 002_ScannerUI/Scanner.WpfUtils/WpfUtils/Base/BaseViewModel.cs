@@ -46,9 +46,16 @@ namespace WpfUtils.Base
             if (exception != null) ShowError(exception.Message);
         }
 
+        /// <summary>
+        /// Called from a worker thread, the message is shown on the UI thread.
+        /// </summary>
         protected void ShowError(string text, string caption = "Ошибка")
         {
-            ShowError(GetOwner(), text, caption);
+            var dispatcher = Application.Current?.Dispatcher;
+            if (dispatcher != null && !dispatcher.CheckAccess())
+                dispatcher.Invoke(() => ShowError(text, caption));
+            else
+                ShowError(GetOwner(), text, caption);
         }
 
         protected void ShowError(Window owner, string text, string caption = "Ошибка")

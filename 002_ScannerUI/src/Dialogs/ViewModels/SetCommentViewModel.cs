@@ -58,13 +58,15 @@ namespace Scanner.UI.Dialogs.ViewModels
         }
 
         /// <summary>
-        /// Sends the keys with no comment text. It then closes with OK but no "comment" or "keys"
-        /// parameters, which separates it from Commit.
+        /// Sends the keys with no comment text. It then closes with OK and the "keys" but no
+        /// "comment", which separates it from Commit.
         /// </summary>
         public async void Delete()
         {
             await _scanService.SetCommentAsync(_examInfo.Station, _examInfo.CurrentAuditory, _examInfo.CurrentSubject, ImageKeys);
-            RaiseRequestClose(new DialogResult(ButtonResult.OK));
+            var result = new DialogResult(ButtonResult.OK);
+            result.Parameters.Add("keys", ImageKeys);
+            RaiseRequestClose(result);
         }
     }
 }

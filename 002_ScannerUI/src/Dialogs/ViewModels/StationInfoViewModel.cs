@@ -180,6 +180,7 @@ namespace Scanner.UI.Dialogs.ViewModels
                     // registration.
                     Station.Region = ogeToken.RegionCode;
                     Station.Ppe = ogeToken.StationCode;
+                    NotifyPropertyChanged(() => Station);
                 }
             }
             else

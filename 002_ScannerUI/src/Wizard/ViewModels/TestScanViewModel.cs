@@ -436,7 +436,7 @@ namespace Scanner.UI.Wizard.ViewModels
                     Parallel.ForEach(result, item =>
                     {
                         var scan = images.First(i => i.Id == item.ScanKey);
-                        item.Data = scan.Image.Data.BytesToBitmapImage(item.CurrentRotation, false);
+                        item.Data = scan.Image.Data.BytesToBitmapImage(item.CurrentRotation);
                         item.ImageName = _scanService.GetScanName(scan, ExamInfo.CurrentSubject);
                         // Size.Empty is 0x0. In that case PreviewSize is used so items never get
                         // zero dimensions.
@@ -785,9 +785,9 @@ namespace Scanner.UI.Wizard.ViewModels
                         item.ImageName = _scanService.GetScanName(scan, ExamInfo.CurrentSubject);
                         // Rotation comes from the stored scan. RotateLeft and RotateRight update
                         // scan.Image.CurrentRotation so a reload keeps the rotation.
-                        item.Data = scan.Image.Data.BytesToBitmapImage(scan.Image.CurrentRotation, false);
-                        item.Height = 280;
-                        item.Width = 198;
+                        item.Data = scan.Image.Data.BytesToBitmapImage(scan.Image.CurrentRotation);
+                        item.Height = _size.Height;
+                        item.Width = _size.Width;
                     });
 
                     return result;

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 namespace Scanner.UI.Wizard.Views
 {
     /// <summary>
-    /// TODO
+    /// Technical preparation: the check list of date, scanner, calibration, test scan, certificates, token and protocol.
     /// </summary>
     public partial class TechRequirementsView : UserControl
     {

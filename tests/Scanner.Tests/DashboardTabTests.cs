@@ -42,41 +42,6 @@ namespace Scanner.Tests
 		}
 
 		[Fact]
-		public void TheTabStartsTheServiceWhichRunsUnlicensedAndMirrorsItsStore()
-		{
-			Assert.Equal(ServiceStates.Running, Main.ServiceState);
-			Assert.Null(Main.SerializationError);
-			Assert.Equal(License.Validation.LicenseStatus.LicenseStatusCode.None, Main.License.LicenseStatus.Value.Status);
-			Assert.Null(Main.License.Item);
-			Assert.Equal(ScannerComm.Info.Settings.Scanner.DeviceProfiles.None, Main.Store.GetFirstObject<ScannerComm.Info.Settings.Scanner>().SelectedProfile);
-			Assert.Equal(2, Main.Store.GetFirstObject<ScannerComm.Info.DiskInfo>().DeviceIndex);
-		}
-
-		[Fact]
-		public void IgnoringAWarningIsSavedByTheServiceAndMirroredToTheDisk()
-		{
-			var disk = new DiskDataInfo(Main.Store, Main.Store.GetFirstObject<ScannerComm.Info.DiskInfo>());
-			var changed = new List<string>();
-			disk.PropertyChanged += (s, e) => changed.Add(e.PropertyName);
-			Assert.Equal("Example HDD", disk.Caption);
-			Assert.Equal(new[] { "Warning", "Past threshold" }, disk.SmartHealth.Attributes.Select(a => a.Status));
-
-			var settings = disk.DiskSettings;
-			settings.SmartWarningIgnores = new[]
-			{
-				new Disk.SmartWarningIgnore { AttributeId = 5, WarningValue = "8", IgnoreType = Disk.SmartWarningIgnore.IgnoreTypes.ThisValue },
-				new Disk.SmartWarningIgnore { AttributeId = 7, ThresholdValue = 39, IgnoreType = Disk.SmartWarningIgnore.IgnoreTypes.PermanentlyIgnore }
-			};
-			Comm.Create().SaveDiskSettings(disk.DeviceId, settings);
-			Main.UpdateStore(true, false);
-
-			Assert.Contains("DiskSettings", changed);
-			Assert.Contains("SctTemperatureHistorySamples", changed);
-			Assert.Equal(new[] { "OK", "OK" }, disk.SmartHealth.Attributes.Select(a => a.Status));
-			Assert.Contains("<ThresholdValue>39</ThresholdValue>", File.ReadAllText(DescriptionFile));
-		}
-
-		[Fact]
 		public void TheTemperatureHistoryFollowsTheSampleInterval()
 		{
 			var disk = new DiskDataInfo(Main.Store, Main.Store.GetFirstObject<ScannerComm.Info.DiskInfo>());

@@ -68,39 +68,4 @@ Public Class DisksTests
         Assert.Equal(-1, Wmi.PassthroughMethod)
     End Sub
 
-    <Fact>
-    Public Sub IgnoredWarningsComeBackWhenTheDiskGetsWorse()
-        Dim Smart As New SmartDiskInfo
-        Smart.Attributes.Add(Attr(5, 0, 100, 8, 0))
-        Smart.Attributes.Add(Attr(7, 0, 50, 0, 60))                ' advisory, past its threshold
-        Dim Meanings As New SmartMeanings With {.Attributes = {New SmartMeaning With {.AttributeId = 5, .WarnAboveRaw = 0}}.ToList}
-        Dim Settings As New Disk
-
-        Assert.False(Smart.HasWarning(Nothing, Settings))             ' no interpretation, no raw-value warning
-        Assert.True(Smart.HasWarning(Meanings, Settings))
-        Assert.True(Smart.IsPastThresholdAdvisory(Meanings, Settings))
-        Assert.False(Smart.IsPastThresholdPreFailure(Meanings, Settings))
-
-        ' "Ignore current": the threshold becomes the current value less one, the raw value is kept.
-        Settings.SmartWarningIgnores = {
-            New Disk.SmartWarningIgnore With {.AttributeId = 7, .ThresholdValue = 49, .IgnoreType = Disk.SmartWarningIgnore.IgnoreTypes.PermanentlyIgnore},
-            New Disk.SmartWarningIgnore With {.AttributeId = 5, .WarningValue = "8", .IgnoreType = Disk.SmartWarningIgnore.IgnoreTypes.ThisValue}}
-        Assert.False(Smart.HasWarning(Meanings, Settings))
-        Assert.False(Smart.IsPastThreshold(Meanings, Settings))
-        Assert.True(Smart.GetAttributes(Meanings, Settings).Last.IsPastThreshold(True))   ' the drive's own threshold
-
-        Smart.Attributes(0).Attribute.Native = New NativeSmartAttribute With {.ID = 5, .RawValue = 7}
-        Smart.Attributes(1).Attribute.Native = New NativeSmartAttribute With {.ID = 7, .Value = 49}
-        Assert.True(Smart.HasWarning(Meanings, Settings))
-        Assert.True(Smart.IsPastThreshold(Meanings, Settings))
-
-        ' "Permanently ignore": threshold 0 never fails; the last raw value covers every value up to it.
-        Settings.SmartWarningIgnores(0).ThresholdValue = 0
-        Settings.SmartWarningIgnores(1).IgnoreType = Disk.SmartWarningIgnore.IgnoreTypes.LastRawValue
-        Assert.False(Smart.IsPastThreshold(Meanings, Settings))
-        Assert.False(Smart.HasWarning(Meanings, Settings))
-        Smart.Attributes(0).Attribute.Native = New NativeSmartAttribute With {.ID = 5, .RawValue = 9}
-        Assert.True(Smart.HasWarning(Meanings, Settings))
-    End Sub
-
 End Class

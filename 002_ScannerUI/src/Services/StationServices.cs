@@ -67,6 +67,7 @@ namespace Scanner.UI.Services
             registry.RegisterSingleton<ImageCache>();
             registry.Register<ImageListViewModel, ImageListViewModel>();
             registry.Register<PreviewButtonsViewModel, PreviewButtonsViewModel>();
+            registry.Register<LoginViewModel, LoginViewModel>();
             registry.RegisterSingleton<IWizardStepBuilder, WizardStepBuilder>();
             registry.RegisterSingleton<Texts.HeaderView>();
             registry.RegisterSingleton<Texts.ScanView>();

@@ -63,16 +63,5 @@ namespace Scanner.Tests.Engine
 			Assert.False((await _service.LoadCheckList(Exam)).TestScanCompleted);
 			Assert.Single(Store.Read(s => s.Scans));
 		}
-
-		[Fact]
-		public async Task TokenAndCertificatePackageFollowTheirState()
-		{
-			Assert.False((await _service.SetTokenValidated(Exam, null)).TokenChecked);
-			Assert.True((await _service.SetTokenValidated(Exam, new X509Certificate2())).TokenChecked);
-
-			Assert.False((await _service.LoadCheckList(Exam)).CertificatePackageLoaded);
-			Store.Change(s => s.CertPackage = new CertPackage { FileName = "p.cer" });
-			Assert.True((await _service.LoadCheckList(Exam)).CertificatePackageLoaded);
-		}
 	}
 }

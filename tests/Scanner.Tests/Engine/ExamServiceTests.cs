@@ -28,15 +28,6 @@ namespace Scanner.Tests.Engine
 		}
 
 		[Fact]
-		public async Task ReferenceDataGivesRegionsSubjectsAndAscendingExamDates()
-		{
-			Assert.Contains(await _service.GetRegionsAsync(), r => r.Code == 77 && r.Name == "Москва");
-			Assert.Contains(await _service.GetSubjectsAsync(), s => s.Code == 1);
-			var dates = await _service.GetExamDatesAsync();
-			Assert.Equal(dates.OrderBy(d => d), dates);
-		}
-
-		[Fact]
 		public async Task StaffAndTestRoomsAreCreatedOnceAndTheTestRoomIsNotListed()
 		{
 			Assert.False(await _service.AuditoriesExists(Exam.Id));

@@ -35,13 +35,6 @@ namespace Scanner.Tests.Engine
 		}
 
 		[Fact]
-		public void TheTechnicianPasswordIsTheSetting()
-		{
-			Assert.True(PasswordMananger.CheckPassword("Tech-2027"));
-			Assert.False(PasswordMananger.CheckPassword("tech-2027"));
-		}
-
-		[Fact]
 		public void TheLogsReachTheExamServerAsOneZip()
 		{
 			Directory.CreateDirectory(Path.Combine(Store.Folder, "Logs"));

@@ -83,6 +83,23 @@ namespace Scanner.Tests.Engine
 		}
 
 		[Fact]
+		public async Task AFilterShowsTheScansCountedInItsStatisticGroup()
+		{
+			var scans = await Scan("type=Registration_barcode=1001_subject=1", "type=AnswerBlank1_barcode=1001_subject=1", "type=Registration_barcode=1002_subject=1", "type=MarkersForm", "type=Registration_barcode=1003_subject=2");
+			string Group(Statistic filter) => string.Join(" ", _statistic.Calculate(scans, filter, Exam.Subject, false).Select(s => s.Barcode ?? s.BlankType.ToString()));
+
+			Assert.Equal("1001 1001 1002 MarkersForm 1003", Group(Statistic.Total));
+			Assert.Equal("MarkersForm", Group(Statistic.Forms));
+			Assert.Equal("1001 1001 1002 1003", Group(Statistic.Works));
+			Assert.Equal("1002 1003", Group(Statistic.Incomplete));
+			Assert.Equal("1003", Group(Statistic.Errors));
+			await _scans.SetCommentAsync(null, _room, Exam.Subject, new List<Guid> { scans[4].Id }, "Участник ошибся предметом");
+			scans = (await _scans.GetAuditoryScansAsync(_room.Id)).ToList();
+			Assert.Equal("", Group(Statistic.Errors));
+			Assert.Equal("1003", Group(Statistic.Commented));
+		}
+
+		[Fact]
 		public async Task LinkingPutsEachSetTogetherAndAMovedBlankBreaksItsLink()
 		{
 			Exam.Subject.BlankSetType = BlankSetType.Linked;

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Kim.Common.Infrastructure.Enums;
-using Kim.Extension;
 using Scanner.Engine.Core.Serializer;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Extensions;
@@ -40,8 +39,6 @@ namespace Scanner.Engine.Core
 
         public static IEnumerable<BlankBarcodeType> Flags(BlankBarcodeType types) =>
             Enum.GetValues(typeof(BlankBarcodeType)).Cast<BlankBarcodeType>().Where(t => (types & t) != 0);
-
-        public static string Describe(BlankBarcodeType types) => string.Join(", ", Flags(types).Select(t => t.GetDescription()));
 
         public static bool IsParticipant(Scan scan) => (scan.BlankType & Participant) != 0;
 
@@ -111,12 +108,36 @@ namespace Scanner.Engine.Core
             return new AuditoryStatistic
             {
                 All = scans.Count,
-                Forms = scans.Count(s => (s.BlankType & Forms) != 0),
+                Forms = Group(scans, Statistic.Forms, subject).Count(),
                 Works = sets.Count,
                 Incomplete = sets.Count(set => !IsComplete(set, mandatory)),
-                Errors = scans.Count(s => (s.BadFormat & BadFormatType.Err) != 0 && (s.BadFormat & BadFormatType.Comment) == 0),
-                Commented = scans.Count(s => (s.BadFormat & BadFormatType.Comment) != 0)
+                Errors = Group(scans, Statistic.Errors, subject).Count(),
+                Commented = Group(scans, Statistic.Commented, subject).Count()
             };
+        }
+
+        /// <summary>
+        /// The scans counted in a statistic group of the room: the forms, the blanks of the sets,
+        /// those of the incomplete sets, the pages with faults and no comment, the commented pages;
+        /// All and Total are every scan.
+        /// </summary>
+        public static IEnumerable<Scan> Group(List<Scan> scans, Statistic group, Subject subject)
+        {
+            switch (group)
+            {
+                case Statistic.Forms:
+                    return scans.Where(s => (s.BlankType & Forms) != 0);
+                case Statistic.Works:
+                    return scans.Where(InSet);
+                case Statistic.Incomplete:
+                    return Sets(scans).Where(set => !IsComplete(set, Mandatory(subject.BlankSetType))).SelectMany(set => set);
+                case Statistic.Errors:
+                    return scans.Where(s => (s.BadFormat & BadFormatType.Err) != 0 && (s.BadFormat & BadFormatType.Comment) == 0);
+                case Statistic.Commented:
+                    return scans.Where(s => (s.BadFormat & BadFormatType.Comment) != 0);
+                default:
+                    return scans;
+            }
         }
 
         public static List<Scan> Scans(StationState state, Guid auditoryId) =>

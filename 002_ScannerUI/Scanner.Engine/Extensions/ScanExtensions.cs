@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using Kim.Common.Infrastructure.Enums;
+using Kim.Extension;
 using Scanner.Engine.Core;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Dto.TestScans;
@@ -26,6 +27,11 @@ namespace Scanner.Engine.Extensions
                     return allowed | BlankBarcodeType.AnswerBlankAdditional | BlankBarcodeType.AnswerBlankAdditional2;
             }
         }
+
+        /// <summary>
+        /// The descriptions of the blank types, comma separated.
+        /// </summary>
+        public static string Describe(this BlankBarcodeType types) => string.Join(", ", ScanRules.Flags(types).Select(t => t.GetDescription()));
 
         /// <summary>
         /// Numbers the scans in list order, from 1.

@@ -16,14 +16,14 @@ namespace Scanner.Engine.Services
         {
             var help = new StringBuilder($"Экзамен: {subject.Code:00} - {subject.Name}.").AppendLine();
             if (isStaff)
-                return help.AppendLine($"В штабе сканируются формы ППЭ: {ScanRules.Describe(ScanRules.Forms)}.")
+                return help.AppendLine($"В штабе сканируются формы ППЭ: {ScanRules.Forms.Describe()}.")
                     .AppendLine("Формы упорядочиваются по аудиториям.").ToString();
-            help.AppendLine($"Комплект бланков участника: {ScanRules.Describe(ScanRules.Mandatory(subject.BlankSetType))}.")
-                .AppendLine($"Допустимые бланки: {ScanRules.Describe(subject.BlankSetType.GetAllowedBlanks() & ~ScanRules.Forms)}.")
+            help.AppendLine($"Комплект бланков участника: {ScanRules.Mandatory(subject.BlankSetType).Describe()}.")
+                .AppendLine($"Допустимые бланки: {(subject.BlankSetType.GetAllowedBlanks() & ~ScanRules.Forms).Describe()}.")
                 .AppendLine("Бланки одного комплекта имеют общий штрихкод.");
             if (subject.BlankSetType == BlankSetType.Linked)
                 help.AppendLine("Бланки комплекта сканируются подряд, начиная с бланка регистрации; команда «Связать» собирает комплекты.");
-            return help.AppendLine($"Формы ППЭ ({ScanRules.Describe(ScanRules.StationForms)}), отсканированные в аудитории, переносятся в штаб.").ToString();
+            return help.AppendLine($"Формы ППЭ ({ScanRules.StationForms.Describe()}), отсканированные в аудитории, переносятся в штаб.").ToString();
         }
     }
 }

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using Kim.Common.Infrastructure.Enums;
 using Scanner.Engine.Core;
 using Scanner.Engine.Dto;
+using Scanner.Engine.Extensions;
 using Scanner.Engine.Interfaces;
 
 namespace Scanner.Engine.Services
@@ -33,7 +34,7 @@ namespace Scanner.Engine.Services
             if (auditory.ParticipantCount > 0 && statistic.Works != auditory.ParticipantCount)
                 Add(NotificationState.Warning, $"Комплектов бланков {statistic.Works}, участников {auditory.ParticipantCount}.");
             if (statistic.Incomplete > 0)
-                Add(error, $"Неполных комплектов бланков {statistic.Incomplete} (в комплекте: {ScanRules.Describe(ScanRules.Mandatory(subject.BlankSetType))}).");
+                Add(error, $"Неполных комплектов бланков {statistic.Incomplete} (в комплекте: {ScanRules.Mandatory(subject.BlankSetType).Describe()}).");
             if (statistic.Errors > 0)
                 Add(error, $"Изображений с ошибками без комментария {statistic.Errors}.");
             if (statistic.Commented > 0)

@@ -23,18 +23,8 @@ namespace Scanner.Engine.Services
         /// <summary>
         /// The scans of the group, in their order, counted as the room's statistic counts them.
         /// </summary>
-        public IEnumerable<Scan> Calculate(List<Scan> scans, Statistic filter, Subject subject, bool isStaff)
-        {
-            var incomplete = ScanRules.Sets(scans).Where(set => !ScanRules.IsComplete(set, ScanRules.Mandatory(subject.BlankSetType)))
-                .Select(set => set.Key).ToList();
-            return scans.Where(s =>
-                filter == Statistic.Forms ? (s.BlankType & ScanRules.Forms) != 0
-                : filter == Statistic.Works ? ScanRules.InSet(s)
-                : filter == Statistic.Incomplete ? ScanRules.InSet(s) && incomplete.Contains(s.Barcode)
-                : filter == Statistic.Errors ? (s.BadFormat & BadFormatType.Err) != 0 && (s.BadFormat & BadFormatType.Comment) == 0
-                : filter == Statistic.Commented ? (s.BadFormat & BadFormatType.Comment) != 0
-                : true).OrderBy(s => s.BlankNumber).ToList();
-        }
+        public IEnumerable<Scan> Calculate(List<Scan> scans, Statistic filter, Subject subject, bool isStaff) =>
+            ScanRules.Group(scans, filter, subject).OrderBy(s => s.BlankNumber).ToList();
 
         /// <summary>
         /// Every participant's set of the room holds the subject's mandatory blanks.

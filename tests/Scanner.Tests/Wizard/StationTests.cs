@@ -67,8 +67,7 @@ namespace Scanner.Tests.Wizard
 			return dialog;
 		}
 
-		private async Task<Auditory> Room(int code, AuditoryStatistic statistic = null) =>
-			await Resolve<IExamService>().AddOrUpdateAuditory(new Auditory { ExamId = _exam.Id, Code = code, Statistic = statistic ?? new AuditoryStatistic() });
+		private Task<Auditory> Room(int code) => Resolve<IExamService>().AddOrUpdateAuditory(new Auditory { ExamId = _exam.Id, Code = code });
 
 		[Fact]
 		public async Task ANewExamOfTheReferenceDataBecomesTheCurrentExamAndTheWizardGoesOn()

@@ -1,10 +1,9 @@
-using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using Kim.Common.Infrastructure.Enums;
-using Kim.Extension;
 using Scanner.Engine.Dto;
+using Scanner.Engine.Extensions;
 
 namespace Scanner.UI.Wizard.Helpers
 {
@@ -34,8 +33,7 @@ namespace Scanner.UI.Wizard.Helpers
             var skipped = all.Except(exporting).Select(Name).ToList();
             if (skipped.Any())
                 text.AppendLine("Не экспортируются: " + string.Join(", ", skipped) + ".");
-            var blanks = Enum.GetValues(typeof(BlankBarcodeType)).Cast<BlankBarcodeType>().Where(t => allowedBlanks.HasFlag(t));
-            text.Append("Бланки экзамена: " + string.Join(", ", blanks.Select(t => t.GetDescription())) + ".");
+            text.Append("Бланки экзамена: " + allowedBlanks.Describe() + ".");
             return new ExportSummary(text.ToString());
         }
 

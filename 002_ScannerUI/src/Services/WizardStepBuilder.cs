@@ -83,7 +83,7 @@ namespace Scanner.UI.Services
             var step = _steps[stepName];
             var navigation = ++_navigations;
             from?.Leave();
-            if (from != null) _reachedFrom[step] = NameOf(from);
+            if (from != null && stepName != GetPrevious(from)) _reachedFrom[step] = NameOf(from);
             var parameters = new NavigationParameters
             {
                 { "step", step }, { "examinfo", _examInfo }, { "previousStep", from == null ? null : NameOf(from) }

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.IO;
 using System.Linq;
+using System.Runtime.Serialization;
 using System.Security;
 using System.Threading.Tasks;
 using CommonServiceLocator;
@@ -35,11 +36,13 @@ namespace Scanner.Tests.Wizard
 	/// The station's view models on its services as the program registers them, on a data store in a
 	/// new temporary folder. Regions, dialog windows and the steps' views are WPF, which Mono lacks:
 	/// here the regions, the dialog service and the step builder record what is asked of them, and a
-	/// dialog is its own view model, opened and driven by the test.
+	/// dialog is its own view model, opened and driven by the test. The real step builder gets its
+	/// steps from the test unconstructed, as most steps' constructors need WPF.
 	/// </summary>
-	public class StationTests : IRegionManager, IDialogService, IWizardStepBuilder
+	public class StationTests : IRegionManager, IDialogService, IWizardStepBuilder, IContainerProvider
 	{
 		private readonly UnityContainerExtension _container = new UnityContainerExtension();
+		private readonly Dictionary<string, StepBaseViewModel> _steps = new Dictionary<string, StepBaseViewModel>();
 		private readonly List<string> _requests = new List<string>();
 		private readonly ExamView _exam = new ExamView { Id = Guid.NewGuid(), ExamDate = new DateTime(2027, 5, 27), Subject = new Subject { Code = 1, Name = "Русский язык" } };
 		private IDialogResult _closed;
@@ -271,6 +274,27 @@ namespace Scanner.Tests.Wizard
 			Assert.Equal(ButtonResult.OK, _closed.Result);
 		}
 
+		[Fact]
+		public void BackLeadsToTheStepAStepWasReachedFromGoingForward()
+		{
+			var wizard = new WizardStepBuilder(this, this, Resolve<ExamInfo>());
+			wizard.Build();
+			StepBaseViewModel Step(string view) => _steps[view + "Model"];
+			string Back(string view) => wizard.GetPrevious(Step(view));
+			void Move(string from, string to) => wizard.MoveTo(Step(from), to);
+			wizard.GetStartup();
+
+			Move("SelectExamView", "TechRequirementsView");
+			Move("TechRequirementsView", "LoadKeyAndJournalsView");
+			Move("LoadKeyAndJournalsView", Back("LoadKeyAndJournalsView"));
+			Assert.Equal("SelectExamView", Back("TechRequirementsView"));
+
+			Move("SelectExamView", "CreateExamView");
+			Move("CreateExamView", "TechRequirementsView");
+			Move("TechRequirementsView", Back("TechRequirementsView"));
+			Assert.Equal("SelectExamView", Back("CreateExamView"));
+		}
+
 		private static SecureString Secure(string text)
 		{
 			var secure = new SecureString();
@@ -305,5 +329,9 @@ namespace Scanner.Tests.Wizard
 		string IWizardStepBuilder.GetNext(StepBaseViewModel step) => "next";
 
 		string IWizardStepBuilder.GetPrevious(StepBaseViewModel step) => "back";
+
+		object IContainerProvider.Resolve(Type type) => _steps[type.Name] = (StepBaseViewModel)FormatterServices.GetUninitializedObject(type);
+
+		object IContainerProvider.Resolve(Type type, string name) => throw new NotSupportedException();
 	}
 }

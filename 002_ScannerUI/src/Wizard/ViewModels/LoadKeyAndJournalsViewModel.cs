@@ -141,20 +141,6 @@ namespace Scanner.UI.Wizard.ViewModels
             LoadPrintJournalsCommand = new RelayCommand(LoadPrintJournals, CanLoadJournals);
             CheckTokenCommand = new RelayCommand(CheckToken, CanCheckToken);
 
-            // The password-based key load is hidden for regions whose source is IsOgePlus. With no
-            // exam or no station region, it stays visible.
-            if (ExamIsLoaded() && ExamInfo.Station?.Region != null)
-            {
-                var source = RegionSourceManager.GetSourceByRegion(ExamInfo.Station.Region.Value);
-                CanLoadKeyByPass = source.IsOgePlus
-                    ? Visibility.Collapsed
-                    : Visibility.Visible;
-            }
-            else
-            {
-                CanLoadKeyByPass = Visibility.Visible;
-            }
-
         }
         /// <summary>
         /// Moving on needs a loaded key. When encryption is on, the token must also have been
@@ -382,6 +368,19 @@ namespace Scanner.UI.Wizard.ViewModels
         protected override async void StepLoaded()
         {
             base.StepLoaded();
+            // The password-based key load is hidden for regions whose source is IsOgePlus. With no
+            // exam or no station region, it stays visible.
+            if (ExamIsLoaded() && ExamInfo.Station?.Region != null)
+            {
+                var source = RegionSourceManager.GetSourceByRegion(ExamInfo.Station.Region.Value);
+                CanLoadKeyByPass = source.IsOgePlus
+                    ? Visibility.Collapsed
+                    : Visibility.Visible;
+            }
+            else
+            {
+                CanLoadKeyByPass = Visibility.Visible;
+            }
             EncryptionType = _configurationService.EncryptionType;
 
             // Region 0 is passed when there is no station or no region.

@@ -132,8 +132,13 @@ namespace Scanner.Engine.ExamService
             return s.Auditories.RemoveAll(a => a.Id == auditory.Id);
         });
 
-        public Task SaveCurrentAuditoryAsync(ExamView exam, Auditory auditory) =>
-            exam == null || auditory == null ? Task.CompletedTask : AddOrUpdateAuditory(auditory);
+        /// <summary>
+        /// Stores the current room when the store lacks it. A stored room stays as stored: each of
+        /// its changes is written where it is made, and the copy may be older (an export mark).
+        /// </summary>
+        public Task SaveCurrentAuditoryAsync(ExamView exam, Auditory auditory) => exam == null || auditory == null
+            ? Task.CompletedTask
+            : Change(s => s.Auditories.FirstOrDefault(a => a.Id == auditory.Id) ?? Add(s, auditory));
 
         public Task<Auditory> SetIgnoreNotificationsAsync(Guid auditoryId) => Change(s =>
         {

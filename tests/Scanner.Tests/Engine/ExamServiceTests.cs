@@ -50,7 +50,7 @@ namespace Scanner.Tests.Engine
 			Assert.False(room.ReadyToScan);
 
 			room.ParticipantCount = 15;
-			await _service.SaveCurrentAuditoryAsync(Exam, room);
+			await _service.AddOrUpdateAuditory(room);
 			Assert.True((await _service.GetAuditoryAsync(Exam.Id, room.Id)).ReadyToScan);
 			await Assert.ThrowsAsync<InvalidOperationException>(() => _service.AddOrUpdateAuditory(new Auditory { ExamId = Exam.Id, Code = 12 }));
 

@@ -56,6 +56,7 @@ namespace Scanner.Tests.Engine
 			Assert.Equal((77, 1234, "27.05.2027", 1, TypeFile.Archive), (package.RegionCode, package.StationCode, package.ExamDate, package.SubjectCode, package.File));
 			Assert.Equal(new[] { 1, 2 }, package.Auditorium.Select(a => a.AuditoryCode));
 			Assert.Equal(new[] { BlankBarcodeType.Registration, BlankBarcodeType.AnswerBlank1 }, package.Auditorium[1].ScanDocuments.Select(d => d.DocType).ToArray());
+			await new Scanner.Engine.ExamService.ExamService(Store).SaveCurrentAuditoryAsync(Exam, rooms[0]);
 			Assert.Equal(new[] { true, true, false }, Store.Read(s => rooms.Select(r => s.Auditories.Single(a => a.Id == r.Id).ExportDateTime != null).ToArray()));
 		}
 

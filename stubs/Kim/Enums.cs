@@ -76,9 +76,10 @@ namespace Kim.Common.Configurations
     {
         None = 0,
         Disabled = None,
-        Gost = 1,
-        DigitalToken = 2,
+        /// <summary>The one mode in which the station's token is stored and checked, under three names.</summary>
         Asymmetric = 3,
+        Gost = Asymmetric,
+        DigitalToken = Asymmetric,
     }
 }
 

@@ -9,6 +9,8 @@ using System.Threading.Tasks;
 using CommonServiceLocator;
 using Kim.Common.Infrastructure.Enums;
 using Kim.Common.Infrastructure.Enums.Common;
+using Kim.Crypto.Interfaces;
+using Kim.Crypto.Rsa.Entity;
 using Kim.Extension;
 using Kim.ValidationMessage.Enums;
 using Prism.Ioc;
@@ -293,6 +295,18 @@ namespace Scanner.Tests.Wizard
 			Move("CreateExamView", "TechRequirementsView");
 			Move("TechRequirementsView", Back("TechRequirementsView"));
 			Assert.Equal("SelectExamView", Back("CreateExamView"));
+		}
+
+		[Fact]
+		public void ATokenFileGivesTheStationsCodesAndOpensOnlyWithItsPin()
+		{
+			var token = (OgeTokenPfxContainer)Resolve<ITokenReader>().Read(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Token", "token.tkn"));
+			Assert.Equal((77, 1234), (token.RegionCode, token.StationCode));
+
+			var crypto = Resolve<ICryptoService>();
+			crypto.LoadContainer(token);
+			Assert.False(crypto.Login("4321"));
+			Assert.True(crypto.Login("1234") && crypto.GetCertificate().HasPrivateKey);
 		}
 
 		private static SecureString Secure(string text)

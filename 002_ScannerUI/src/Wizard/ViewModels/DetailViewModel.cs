@@ -207,6 +207,8 @@ namespace Scanner.UI.Wizard.ViewModels
             newImage.ImageName = _scanService.GetScanName(scan, ExamInfo.CurrentSubject);
 
             ImageListViewModel.Images[index] = newImage;
+            // The strip drops the selection of a replaced item: the new one is selected again.
+            ImageListViewModel.SelectedItem = newImage;
 
             SelectedImageChanged(newImage);
         }
@@ -276,10 +278,16 @@ namespace Scanner.UI.Wizard.ViewModels
             await _imageCache.Filtering(_examInfo.CurrentSubject, _examInfo.CurrentAuditory.IsStaff);
 
             // This handles deleting the last page. Example: with 5 images, deleting index 4 leaves
-            // 4, so index becomes 3.
+            // 4, so index becomes 3. With no page left in the filtered list, the wizard goes back
+            // to the scan view.
             if (_imageCache.Images.Count <= index)
             {
-                index--;
+                index = _imageCache.Images.Count - 1;
+            }
+            if (index < 0)
+            {
+                ToPreview();
+                return;
             }
 
             _imageCache.SelectedItem = _imageCache.Images.ElementAt(index);

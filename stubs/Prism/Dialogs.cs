@@ -107,7 +107,6 @@ namespace Prism.Services.Dialogs
                 throw new InvalidOperationException($"The dialog '{name}' has no IDialogAware view model.");
 
             var window = new DialogWindow { Content = view, DataContext = viewModel };
-            window.SetBinding(Window.TitleProperty, new Binding(nameof(IDialogAware.Title)));
             var owner = Application.Current?.Windows.OfType<Window>().FirstOrDefault(w => w.IsActive) ?? Application.Current?.MainWindow;
             if (owner != null && owner != window && owner.IsVisible)
                 window.Owner = owner;
@@ -128,6 +127,8 @@ namespace Prism.Services.Dialogs
             };
 
             viewModel.OnDialogOpened(parameters ?? new DialogParameters());
+            // The title is read once the view model has its parameters.
+            window.SetBinding(Window.TitleProperty, new Binding(nameof(IDialogAware.Title)));
             if (modal)
                 window.ShowDialog();
             else

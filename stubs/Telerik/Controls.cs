@@ -31,23 +31,32 @@ namespace Telerik.Windows.Controls
 
 		/// <summary>
 		/// Draws each line series: one point per item in order across the width, its value, read
-		/// through ValueBinding, up the height between the smallest and the largest value.
+		/// through ValueBinding, up the height between the smallest and the largest value. An item
+		/// whose value is null is left out: the line has a gap there.
 		/// </summary>
 		protected override void OnRender(DrawingContext drawingContext)
 		{
 			foreach (var series in Series.OfType<ChartView.LineSeries>().Where(s => s.ItemsSource != null && s.ValueBinding != null))
 			{
 				var values = series.ItemsSource.Cast<object>()
-					.Select(item => Convert.ToDouble(item.GetType().GetProperty(series.ValueBinding.PropertyName).GetValue(item))).ToList();
-				if (values.Count < 2)
+					.Select(item => item.GetType().GetProperty(series.ValueBinding.PropertyName).GetValue(item))
+					.Select(value => value == null ? (double?)null : Convert.ToDouble(value)).ToList();
+				if (values.Count < 2 || values.All(v => v == null))
 					continue;
-				double min = values.Min(), range = Math.Max(values.Max() - min, 1);
-				var points = values.Select((v, i) => new Point(i * ActualWidth / (values.Count - 1), ActualHeight - (v - min) / range * ActualHeight)).ToList();
+				double min = values.Min().Value, range = Math.Max(values.Max().Value - min, 1);
 				var line = new StreamGeometry();
 				using (var context = line.Open())
 				{
-					context.BeginFigure(points[0], false, false);
-					context.PolyLineTo(points.Skip(1).ToList(), true, false);
+					for (var i = 0; i < values.Count; i++)
+					{
+						if (values[i] == null)
+							continue;
+						var point = new Point(i * ActualWidth / (values.Count - 1), ActualHeight - (values[i].Value - min) / range * ActualHeight);
+						if (i == 0 || values[i - 1] == null)
+							context.BeginFigure(point, false, false);
+						else
+							context.LineTo(point, true, false);
+					}
 				}
 				drawingContext.DrawGeometry(null, new Pen(Foreground, 1.5), line);
 			}

@@ -54,7 +54,7 @@ namespace Scanner.UI.Services
             registry.RegisterSingleton<Dbo2KeyService>();
             registry.RegisterSingleton<Dbo2SelectedPrinterService>();
             registry.RegisterSingleton<KeyPasswordService>();
-            registry.RegisterSingleton<SavePasswordService>();
+            registry.Register<SavePasswordService, SavePasswordService>();
             registry.RegisterSingleton<PasswordsKeyService>();
 
             registry.RegisterSingleton<ITokenReader, TokenReader>();

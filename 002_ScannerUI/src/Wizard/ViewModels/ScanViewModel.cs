@@ -686,6 +686,7 @@ namespace Scanner.UI.Wizard.ViewModels
             SetIsBusy("Фильтрация изображений...");
             // Filtering is not passed the filter, so it is stored on the cache before the call.
             Cache.ScanFilter = obj;
+            RefreshStatisticPanel();
             SetIsBusy("Обработка изображений...");
             var result = await Cache.Filtering(ExamInfo.CurrentSubject, ExamInfo.CurrentAuditory.IsStaff);
 

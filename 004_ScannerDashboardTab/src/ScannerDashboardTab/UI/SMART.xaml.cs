@@ -319,6 +319,8 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 				// This fallback offers only the current-warning ignore, never the permanent one.
 				if ((MessageBoxResult.No != MessageBox.Show("Are you sure that you want to hide and ignore the current warning?", "Contoso Scanner", MessageBoxButton.YesNo, MessageBoxImage.Question))) {
 					HideWarnings(false);
+				} else {
+					ButtonHideWarning.IsEnabled = true;
 				}
 			}
 
@@ -455,9 +457,8 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 			var CloudSettings = Main.Store.GetFirstObject<ScannerComm.Info.Settings.Cloud>(false);
 
 			if (CloudSettings == null) {
-				// Without cloud settings the opt-out cannot be saved, so the box is put back to
-				// checked.
-				CheckSubmitToBitFlock.IsChecked = true;
+				// Without cloud settings nothing is submitted, so the box stays unchecked (the
+				// Checked handler unchecks it for the same reason).
 			} else {
 				CloudSettings.SubmitDiskData = false;
 				// With the UID cleared, a later re-enable shows the "submitting" text until a new

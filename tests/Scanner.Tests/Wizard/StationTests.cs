@@ -167,6 +167,7 @@ namespace Scanner.Tests.Wizard
 
 			moved = null;
 			list.Drop(items[2], 0);
+			list.Drop(items[0], 4);
 			list.Drop(items[3], -1);
 			Assert.Null(moved);
 		}

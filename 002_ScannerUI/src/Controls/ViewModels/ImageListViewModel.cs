@@ -103,8 +103,9 @@ namespace Scanner.UI.Controls.ViewModels
 
                 var currentIndex = Images.IndexOf(imgItem);
 
-                // A drop onto its own slot changes nothing and raises no event.
-                if (index == currentIndex) return;
+                // A drop onto its own slot, or onto the slot just after it, changes nothing and
+                // raises no event.
+                if (index == currentIndex || index == currentIndex + 1) return;
 
                 if (currentIndex < index)
                 {

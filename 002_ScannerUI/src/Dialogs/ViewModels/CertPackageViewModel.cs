@@ -124,7 +124,15 @@ namespace Scanner.UI.Dialogs.ViewModels
                 {
                     // Any failure other than expiry deletes the stored package of the current
                     // exam. An expired package is only logged and shown, and nothing is deleted.
-                    await _certificateService.Delete(_examInfo.CurrentExam.Id);
+                    // A failed delete is logged, and the load error is still shown.
+                    try
+                    {
+                        await _certificateService.Delete(_examInfo.CurrentExam.Id);
+                    }
+                    catch (Exception deleteError)
+                    {
+                        _logger.Error(deleteError.Message, true);
+                    }
                     MessageBox.Show(error.Message, "Ошибка!", MessageBoxButton.OK, MessageBoxImage.Error);
                 }
             }

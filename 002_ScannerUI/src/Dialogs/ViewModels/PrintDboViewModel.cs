@@ -98,8 +98,9 @@ namespace Scanner.UI.Dialogs.ViewModels
 
         /// <summary>
         /// Answers whether the loaded key still has at least PrintCount numbers of the requested
-        /// kind. Only a single-entry numbers array counts; any other length means no. Only false
-        /// selects the standard pool, so null and true both check the Chinese pool. A null
+        /// kind. Only a single-entry numbers array counts; any other length means no. Only true
+        /// selects the Chinese pool, so null and false both check the standard pool, the pool
+        /// Print takes them from. A null
         /// PrintCount makes the lifted comparison false, e.g. 5 &gt;= null is false, while 5 &gt;=
         /// 3 is true.
         /// </summary>
@@ -109,7 +110,7 @@ namespace Scanner.UI.Dialogs.ViewModels
             {
                 return false;
             }
-            if (IsChineFromKey == false)
+            if (IsChineFromKey != true)
             {
                 return Dbo2NumbersInfo[0].AvalibleStandart >= PrintCount;
             }
@@ -276,7 +277,15 @@ namespace Scanner.UI.Dialogs.ViewModels
         private async void Print(bool? printType)
         {
             SetIsBusy("Печать ДБО№2...");
-            await Print(printType == true ? BlankKind.Translated : BlankKind.Default);
+            try
+            {
+                await Print(printType == true ? BlankKind.Translated : BlankKind.Default);
+            }
+            catch (Exception e)
+            {
+                ReleaseIsBusy();
+                ShowError(e);
+            }
         }
 
         /// <summary>
@@ -312,7 +321,10 @@ namespace Scanner.UI.Dialogs.ViewModels
                     await OnPrinted(nums);
 
                     PrintStatistic = await _dbo2KeyService.GetPrintStatistic();
-                    Dbo2NumbersInfo = await _dbo2KeyService.GetNumbersInfo();
+                    var numbersInfo = await _dbo2KeyService.GetNumbersInfo();
+                    Dbo2NumbersInfo = numbersInfo == null || numbersInfo.Length == 0
+                        ? new Dbo2NumbersInfo[] { new Dbo2NumbersInfo() }
+                        : numbersInfo;
 
                     // Busy is cleared before the report dialog opens. That dialog records each
                     // number as a success or a reject.

@@ -111,7 +111,7 @@ namespace Scanner.UI.Wizard.ViewModels
             _mapper = mapper;
             ImageRatio = 1;
 
-            MouseWheelCommand = new RelayCommand<MyMouseWheelInfo>(MouseWheel);
+            MouseWheelCommand = new RelayCommand<MyMouseWheelInfo>(MouseWheel, info => CanUseButtons());
                 
             PreviewButtonsViewModel = ServiceLocator.Current.GetInstance<PreviewButtonsViewModel>();
             // Preview-only commands are hidden here. The rest are bound to this step's handlers.
@@ -269,6 +269,7 @@ namespace Scanner.UI.Wizard.ViewModels
 
             if (_examInfo.CurrentAuditory.Statistic.All == 0) 
             {
+                ReleaseIsBusy();
                 ToPreview();
                 return;
             }
@@ -286,6 +287,7 @@ namespace Scanner.UI.Wizard.ViewModels
             }
             if (index < 0)
             {
+                ReleaseIsBusy();
                 ToPreview();
                 return;
             }

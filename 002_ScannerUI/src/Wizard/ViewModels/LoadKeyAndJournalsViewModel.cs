@@ -177,10 +177,17 @@ namespace Scanner.UI.Wizard.ViewModels
                 {
                     return;
                 }
-                var result = await _symmetricKeyService.LoadKeyByPasswordAsync(ExamInfo.CurrentExam,
-                    ExamInfo.CurrentExam.Subject.BlankSetType,
-                    dlg.FileName);
-                LoadKeyResults = new ObservableCollection<CheckItem>(_mapper.Map<IEnumerable<CheckItem>>(result));
+                try
+                {
+                    var result = await _symmetricKeyService.LoadKeyByPasswordAsync(ExamInfo.CurrentExam,
+                        ExamInfo.CurrentExam.Subject.BlankSetType,
+                        dlg.FileName);
+                    LoadKeyResults = new ObservableCollection<CheckItem>(_mapper.Map<IEnumerable<CheckItem>>(result));
+                }
+                catch (Exception e)
+                {
+                    ShowError(e);
+                }
             }
             await LoadData();
         }
@@ -392,7 +399,7 @@ namespace Scanner.UI.Wizard.ViewModels
             await LoadData();
 
             // Load keys load results
-            if (LoadKeyAndJournalsState.KeyLoaded)
+            if (LoadKeyAndJournalsState?.KeyLoaded ?? false)
             {
                 LoadKeyResults = new ObservableCollection<CheckItem>(new List<CheckItem>()
                 {
@@ -416,7 +423,7 @@ namespace Scanner.UI.Wizard.ViewModels
             }
 
             // Load journals load results
-            if (LoadKeyAndJournalsState.JournalsLoaded)
+            if (LoadKeyAndJournalsState?.JournalsLoaded ?? false)
             {
                 LoadJournalResult = new ObservableCollection<CheckItem>(new[]
                 {
@@ -447,7 +454,7 @@ namespace Scanner.UI.Wizard.ViewModels
             if (EncryptionType == EncryptionType.None)
                 return;
 
-            if (!LoadKeyAndJournalsState.KeyLoaded || !LoadKeyAndJournalsState.TokenChecked)
+            if (!(LoadKeyAndJournalsState?.KeyLoaded ?? false) || !(LoadKeyAndJournalsState?.TokenChecked ?? false))
             {
                 TokenCheckResult = new CheckItem()
                 {

@@ -279,6 +279,8 @@ namespace Scanner.UI.Wizard.ViewModels
             {
                 PreviewButtonsViewModel.ShowComand(PreviewButtonsViewModel.Commands.Link);
             }
+            else
+                PreviewButtonsViewModel.HideCommand(PreviewButtonsViewModel.Commands.Link);
 
             // SetCurrentSubject appears only for a non-staff auditory. A null auditory hides it,
             // because null?.IsStaff == false is false.
@@ -898,7 +900,7 @@ namespace Scanner.UI.Wizard.ViewModels
                 }
 
                 var result = false;
-                _dialogService.Show("CalibrationView", null, r =>
+                _dialogService.ShowDialog("CalibrationView", null, r =>
                 {
                     if (r.Result != ButtonResult.OK)
                     {

@@ -345,8 +345,15 @@ namespace Scanner.UI.Wizard.ViewModels
             // discarded and TestScanCompleted must be earned again before the protocol can be
             // saved.
             SetIsBusy("Сброс тестового сканирования...");
-            var checkList = await RequirementsService.ResetTestScan(ExamInfo.CurrentExam);
-            CheckList = checkList;
+            try
+            {
+                var checkList = await RequirementsService.ResetTestScan(ExamInfo.CurrentExam);
+                CheckList = checkList;
+            }
+            catch (Exception e)
+            {
+                ShowError(e);
+            }
             ReleaseIsBusy();
         }
 
@@ -363,7 +370,14 @@ namespace Scanner.UI.Wizard.ViewModels
             }
 
             SetIsBusy("Выбор сканера...");
-            CheckList = await RequirementsService.SetScanner(_examInfo.CurrentExam, scanner);
+            try
+            {
+                CheckList = await RequirementsService.SetScanner(_examInfo.CurrentExam, scanner);
+            }
+            catch (Exception e)
+            {
+                ShowError(e);
+            }
             ReleaseIsBusy();
         }
 

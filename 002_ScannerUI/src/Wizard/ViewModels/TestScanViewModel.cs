@@ -501,6 +501,7 @@ namespace Scanner.UI.Wizard.ViewModels
             }
             catch (Exception ex)
             {
+                ReleaseIsBusy();
                 ShowError(ex);
             }
         }
@@ -536,11 +537,18 @@ namespace Scanner.UI.Wizard.ViewModels
                 return;
             }
 
-            await _scanService.DeleteAsync(ExamInfo.Station, ExamInfo.CurrentExam, auditory, selected);
-            // The remaining scans are reordered after the delete, then the auditory is reloaded
-            // before the images are.
-            await _scanService.OrderScansAsync(ExamInfo.Station, ExamInfo.CurrentExam, auditory.Id, false);
-            TestAuditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, auditory.Id);
+            try
+            {
+                await _scanService.DeleteAsync(ExamInfo.Station, ExamInfo.CurrentExam, auditory, selected);
+                // The remaining scans are reordered after the delete, then the auditory is reloaded
+                // before the images are. A failure is shown, and the images are still reloaded.
+                await _scanService.OrderScansAsync(ExamInfo.Station, ExamInfo.CurrentExam, auditory.Id, false);
+                TestAuditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, auditory.Id);
+            }
+            catch (Exception ex)
+            {
+                ShowError(ex);
+            }
 
             // Released before Load because Load sets and releases its own busy messages.
             ReleaseIsBusy();
@@ -839,8 +847,16 @@ namespace Scanner.UI.Wizard.ViewModels
 
             // Busy is set again because the finally above has already released it.
             SetIsBusy("Упорядочивание изображений...");
-            await _scanService.OrderScansAsync(ExamInfo.Station, ExamInfo.CurrentExam, e.AuditoryId, false);
-            TestAuditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, e.AuditoryId);
+            try
+            {
+                await _scanService.OrderScansAsync(ExamInfo.Station, ExamInfo.CurrentExam, e.AuditoryId, false);
+                TestAuditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, e.AuditoryId);
+            }
+            catch (Exception ex)
+            {
+                // LoadScans below still shows the scans and releases busy.
+                ShowError(ex);
+            }
 
             // The filter is reset to all scans before reloading, so newly scanned pages are not
             // hidden by an earlier filter.
@@ -869,17 +885,17 @@ namespace Scanner.UI.Wizard.ViewModels
         /// </summary>
         private async void RotateLeft()
         {
+            // The result is written back to the item itself, which stays valid if the list is
+            // filtered or reloaded during the await.
             var item = ImageListViewModel.SelectedItem;
-            // The index is taken before the await, and the result is written back through it.
-            var index = ImageListViewModel.Images.IndexOf(item);
 
             var scan = AllImages.First(s => s.Id == item.ScanKey);
             var result = await _scanService.RotateImageLeftAsync(new ImageRotationArg()
             {
                 CurrentRotation = item.CurrentRotation, ImageId = item.ScanKey
             });
-            ImageListViewModel.Images[index].Data = result.Image.BytesToBitmapImage(result.CurrentRotation, false);
-            ImageListViewModel.Images[index].CurrentRotation = result.CurrentRotation;
+            item.Data = result.Image.BytesToBitmapImage(result.CurrentRotation, false);
+            item.CurrentRotation = result.CurrentRotation;
             // The backing scan is updated too, so later redraws from AllImages show the same
             // rotation as the view item.
             scan.Image.CurrentRotation = result.CurrentRotation;
@@ -891,15 +907,14 @@ namespace Scanner.UI.Wizard.ViewModels
         private async void RotateRight()
         {
             var item = ImageListViewModel.SelectedItem;
-            var index = ImageListViewModel.Images.IndexOf(item);
 
             var scan = AllImages.First(s => s.Id == item.ScanKey);
             var result = await _scanService.RotateImageRightAsync(new ImageRotationArg()
             {
                 CurrentRotation = item.CurrentRotation, ImageId = item.ScanKey
             });
-            ImageListViewModel.Images[index].Data = result.Image.BytesToBitmapImage(result.CurrentRotation, false);
-            ImageListViewModel.Images[index].CurrentRotation = result.CurrentRotation;
+            item.Data = result.Image.BytesToBitmapImage(result.CurrentRotation, false);
+            item.CurrentRotation = result.CurrentRotation;
             scan.Image.CurrentRotation = result.CurrentRotation;
         }
 

@@ -162,8 +162,8 @@ namespace Scanner.UI.Dialogs.ViewModels
 
         /// <summary>
         /// Runs when the key service reports a loaded key. A successful load clears any earlier
-        /// load error, and the free counts are then fetched again with the same empty-result
-        /// fallback as StepLoaded.
+        /// load error, and the free counts are then fetched again through LoadNumbersInfo, as
+        /// StepLoaded and a finished print do.
         /// </summary>
         private async void _dbo2KeyService_OnKeyLoaded(Dbo2KeyInfo key)
         {
@@ -173,6 +173,14 @@ namespace Scanner.UI.Dialogs.ViewModels
             ErrorLoadMessage = null;
             ErrorLoadFile = null;
 
+            await LoadNumbersInfo();
+        }
+
+        /// <summary>
+        /// A null or empty result is kept as the one-element placeholder HasFreeNumbers expects.
+        /// </summary>
+        private async Task LoadNumbersInfo()
+        {
             var numbersInfo = await _dbo2KeyService.GetNumbersInfo();
             Dbo2NumbersInfo = numbersInfo == null || numbersInfo.Length == 0
                 ? new Dbo2NumbersInfo[] { new Dbo2NumbersInfo() }
@@ -204,10 +212,7 @@ namespace Scanner.UI.Dialogs.ViewModels
             KeyFile = key?.FileName;
             IsStandartWaveType = key?.IsStandartWaveType;
             KeyInfo = key;
-            var numbersInfo = await _dbo2KeyService.GetNumbersInfo();
-            Dbo2NumbersInfo = numbersInfo == null || numbersInfo.Length == 0
-                ? new Dbo2NumbersInfo[] { new Dbo2NumbersInfo() }
-                : numbersInfo;
+            await LoadNumbersInfo();
             PrintStatistic = await _dbo2KeyService.GetPrintStatistic();
 
             // Restoring the stored printer goes through the property setter, so the value just
@@ -321,10 +326,7 @@ namespace Scanner.UI.Dialogs.ViewModels
                     await OnPrinted(nums);
 
                     PrintStatistic = await _dbo2KeyService.GetPrintStatistic();
-                    var numbersInfo = await _dbo2KeyService.GetNumbersInfo();
-                    Dbo2NumbersInfo = numbersInfo == null || numbersInfo.Length == 0
-                        ? new Dbo2NumbersInfo[] { new Dbo2NumbersInfo() }
-                        : numbersInfo;
+                    await LoadNumbersInfo();
 
                     // Busy is cleared before the report dialog opens. That dialog records each
                     // number as a success or a reject.

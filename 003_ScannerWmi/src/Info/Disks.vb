@@ -91,13 +91,9 @@ Public Class Disks
 			Try
 				Return Store.UsingLock(
 					Function()
-						Dim DiskSettings = TreeItem.DiskSettings.Item?.Value
 						Dim DiskInfo = TreeItem.SmartDiskInfo.Item
 						' A disk without SMART data is never reported hot.
 						If DiskInfo Is Nothing Then Return False
-
-						Dim Meanings = DiskInfo?.SmartMeaning.Item?.Value
-						Dim ScannerSettings = Store.GetFirstObject(Of ScannerComm.Info.Settings.Scanner)(False)
 
 						Return TreeItem.Value.IsHot(Store, 0.0).Result
 					End Function

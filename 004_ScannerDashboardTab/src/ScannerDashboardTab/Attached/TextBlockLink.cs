@@ -86,22 +86,21 @@ namespace ScannerDashboardTab.Attached
 
         private static void UpdateInlines(TextBlock TheTextBlock, string TheText, bool IsLink)
         {
-            TextBlock TheTextBlock_SW = TheTextBlock;                       
             // Clearing first drops the previous run or link, so switching modes never leaves both
             // shown.
-            TheTextBlock_SW.Inlines.Clear();
+            TheTextBlock.Inlines.Clear();
 
             // Null, empty or whitespace-only text leaves the block empty.
             if (!string.IsNullOrWhiteSpace(TheText))
             {
                 if (!IsLink)
-                    TheTextBlock_SW.Inlines.Add(TheText);
+                    TheTextBlock.Inlines.Add(TheText);
                 else
                 {
                     // No NavigateUri or Click handler is set here, so the link only takes
                     // hyperlink styling.
                     var ALink = new Hyperlink(new Run(TheText));
-                    TheTextBlock_SW.Inlines.Add(ALink);
+                    TheTextBlock.Inlines.Add(ALink);
                 }
             }
         }

@@ -785,17 +785,15 @@ namespace ScannerDashboardTab.DataInfo
             set
             {
                 ElapsedEventHandler BootTimerElapsedEventHandler = BootTimer_Elapsed;
-                var BootTimerVB = _BootTimer;
-                if (BootTimerVB != null)
+                if (_BootTimer != null)
                 {
-                    BootTimerVB.Elapsed -= BootTimerElapsedEventHandler;
+                    _BootTimer.Elapsed -= BootTimerElapsedEventHandler;
                 }
 
                 _BootTimer = value;
-                BootTimerVB = _BootTimer;
-                if (BootTimerVB != null)
+                if (_BootTimer != null)
                 {
-                    BootTimerVB.Elapsed += BootTimerElapsedEventHandler;
+                    _BootTimer.Elapsed += BootTimerElapsedEventHandler;
                 }
             }
         }

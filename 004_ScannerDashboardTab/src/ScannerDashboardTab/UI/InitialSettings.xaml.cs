@@ -3,7 +3,6 @@ using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using Telerik.Windows.Controls;
 using ScannerComm.Info.Settings;
 
@@ -76,13 +75,13 @@ namespace ScannerDashboardTab.UI
         /// </summary>
         private void ButtonOk_Click(object sender, RoutedEventArgs e)
         {
-            UpdateSettings(Conversions.ToBoolean(false));
+            UpdateSettings(false);
             this.Close();
         }
 
         private void ButtonCancel_Click(object sender, RoutedEventArgs e)
         {
-            UpdateSettings(Conversions.ToBoolean(true));
+            UpdateSettings(true);
             this.Close();
         }
 
@@ -90,7 +89,7 @@ namespace ScannerDashboardTab.UI
         {
             // This runs after either button too, but the guard makes it act only when the window
             // is closed without a button.
-            UpdateSettings(Conversions.ToBoolean(true)); // If closed (event occurs after button) update settings
+            UpdateSettings(true); // If closed (event occurs after button) update settings
         }
 
         /// <summary>
@@ -109,8 +108,7 @@ namespace ScannerDashboardTab.UI
             }
             catch (Exception ex)
             {
-                Exception exc = ex;
-                Dialogs.StandardDialogs.ShowError("Error saving settings.", exc);
+                Dialogs.StandardDialogs.ShowError("Error saving settings.", ex);
             }
         }
 
@@ -130,7 +128,6 @@ namespace ScannerDashboardTab.UI
                 // set.
                 if (!(Settings is null))
                 {
-                    Scanner _Settings = Settings;
                     if (!IsCanceled)
                     {
                         if (ReferenceEquals(TilesDevices.SelectedItem, TileTablet))
@@ -154,7 +151,7 @@ namespace ScannerDashboardTab.UI
                             UpdateSettings(Scanner.DeviceProfiles.Default, Settings);  // If none selected use the default profile
                         }
                     }
-                    else if (_Settings.SelectedProfile == Scanner.DeviceProfiles.None)
+                    else if (Settings.SelectedProfile == Scanner.DeviceProfiles.None)
                     {
                         UpdateSettings(Scanner.DeviceProfiles.Default, Settings);
                     }

@@ -186,8 +186,6 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 		/// </summary>
 		public bool ReceiveWeakEvent(Type managerType, object sender, EventArgs e)
 		{
-			bool functionReturnValue = false;
-
 			if (managerType.Equals(typeof(PropertyChangedEventManager))) {
 				if (!Dispatcher.CheckAccess()) {
 					// Weak events can arrive on a worker thread, so the call is re-run on the UI
@@ -209,7 +207,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 						// declares only one LineSeries.
 						var TemperatureSeries = ChartTemperatureHistory.Series.Single();
 
-						((Telerik.Windows.Controls.ChartView.ChartSeries) TemperatureSeries).ItemsSource = DiskDataInfo.SmartHealth.SctTemperatureHistorySamples;
+						TemperatureSeries.ItemsSource = DiskDataInfo.SmartHealth.SctTemperatureHistorySamples;
 
 						break;
 					case "DiskSettings":
@@ -224,11 +222,10 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 
 				// Any PropertyChanged notification counts as handled, including property names
 				// this switch ignores.
-				functionReturnValue = true;
+				return true;
 			} else {
-				functionReturnValue = false;
+				return false;
 			}
-			return functionReturnValue;
 		}
 		#endregion
 
@@ -268,8 +265,6 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 			// Done within the UI thread.
 			if (TaskDialog.IsPlatformSupported) {
 				// Show a TaskDialog.
-				var DialogResult = default(TaskDialogResult);
-
 				TaskDialog Dialog = new TaskDialog();
 
 				Dialog.Icon = TaskDialogStandardIcon.None;
@@ -309,7 +304,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 				// We want the first one to be the default.
 				LinkCurrent.Default = true;
 
-				DialogResult = Dialog.Show();
+				var DialogResult = Dialog.Show();
 
 				if (DialogResult == TaskDialogResult.Cancel) {
 					ButtonHideWarning.IsEnabled = true;
@@ -481,8 +476,6 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 
 			if (TaskDialog.IsPlatformSupported) {
 				// Show a TaskDialog.
-				var DialogResult = default(TaskDialogResult);
-
 				TaskDialog Dialog = new TaskDialog();
 
 				Dialog.HyperlinksEnabled = true;
@@ -533,7 +526,7 @@ public partial class SmartDiskWindow : Window, IWeakEventListener
 					Main.OpenWebsite(new Uri(e.LinkText));
 				};
 
-				DialogResult = Dialog.Show();
+				var DialogResult = Dialog.Show();
 
 				// The bitwise | evaluates both sides. ShouldEnable keeps the box checked after
 				// Accept even if Show reports Cancel once the accept handler has closed the

@@ -38,12 +38,7 @@ namespace Scanner.UI.Wizard.ViewModels
 {
     using global::Scanner.WpfUtils;
     using global::Scanner.UI.Base;
-    using system = global::System;
-    using systemIO = global::System.IO;
     using global::System.Windows.Input;
-    using scanner = global::Scanner.WpfUtils.Commands.GlobalCommands;
-    using wpfUtils = global::WpfUtils.Helpers.RelayCommand;
-    using dto = global::Scanner.Engine.Dto;
     using Prism.Services.Dialogs;
     using Scanner.Engine.Dto.TestScans;
     using Kim.ValidationMessage.Enums;
@@ -82,7 +77,7 @@ namespace Scanner.UI.Wizard.ViewModels
         private readonly IStatisticService _statisticService;
 
         //Сервис для работы с тестовыми сканированиями
-        private readonly ITestScanService _testScanStaTestScanService;
+        private readonly ITestScanService _testScanService;
 
         //Сервис для определения необходимости провести тестовое сканирование
         private readonly ICheckRequirementsService _requirementsService;
@@ -224,7 +219,7 @@ namespace Scanner.UI.Wizard.ViewModels
         /// <param name="scanService">сервис для работы со сканированными бланками</param>
         /// <param name="exportService">сервис экспорта</param>
         /// <param name="statisticService">сервис подсчета статистики</param>
-        /// <param name="testScanStaTestScanService">сервис тестового сканирования</param>
+        /// <param name="testScanService">сервис тестового сканирования</param>
         /// <param name="requirementsService">сервис оценки требований</param>
         /// <param name="imageListViewModel">модель для работы со списком отсканированных изображений</param>
         /// <param name="previewButtonsViewModel">Панель кнопок действий</param>
@@ -232,7 +227,7 @@ namespace Scanner.UI.Wizard.ViewModels
         /// <param name="dialogService"></param>
         /// <param name="mapper">сервис маппинга</param>
         public TestScanViewModel(IScanManager scanManager, IRegionManager regionManager, IScanService scanService,
-            IExportService exportService, IStatisticService statisticService, ITestScanService testScanStaTestScanService,
+            IExportService exportService, IStatisticService statisticService, ITestScanService testScanService,
             ICheckRequirementsService requirementsService, ImageListViewModel imageListViewModel, PreviewButtonsViewModel previewButtonsViewModel, ImageCache imageCache, IDialogService dialogService, IMapper mapper)
         {
             // Captured on the UI thread, because ShowExistingScans posts its changes to the Images
@@ -260,31 +255,31 @@ namespace Scanner.UI.Wizard.ViewModels
             PreviewButtonsViewModel.HideCommand(PreviewButtonsViewModel.Commands.Link);
 
             // The shared panel's commands are replaced with this step's handlers and checks.
-            PreviewButtonsViewModel.SelectAllCommand = new wpfUtils(SelectAll, CanSelectAll);
-            PreviewButtonsViewModel.DeleteCommand = new wpfUtils(Delete, CanDelete);
-            PreviewButtonsViewModel.RotateRightCommand = new wpfUtils(RotateRight, CanRotate);
-            PreviewButtonsViewModel.RotateLeftCommand = new wpfUtils(RotateLeft, CanRotate);
-            previewButtonsViewModel.ZoomInCommand = new wpfUtils(ZoomIn, CanZoomIn);
-            previewButtonsViewModel.ZoomOutCommand = new wpfUtils(ZoomOut, CanZoomOut);
+            PreviewButtonsViewModel.SelectAllCommand = new RelayCommand(SelectAll, CanSelectAll);
+            PreviewButtonsViewModel.DeleteCommand = new RelayCommand(Delete, CanDelete);
+            PreviewButtonsViewModel.RotateRightCommand = new RelayCommand(RotateRight, CanRotate);
+            PreviewButtonsViewModel.RotateLeftCommand = new RelayCommand(RotateLeft, CanRotate);
+            previewButtonsViewModel.ZoomInCommand = new RelayCommand(ZoomIn, CanZoomIn);
+            previewButtonsViewModel.ZoomOutCommand = new RelayCommand(ZoomOut, CanZoomOut);
             this._scanManager = scanManager;
             this._regionManager = regionManager;
             this._scanService = scanService;
             this._exportService = exportService;
             this._statisticService = statisticService;
-            this._testScanStaTestScanService = testScanStaTestScanService;
+            this._testScanService = testScanService;
             this._requirementsService = requirementsService;
             this._imageCache = imageCache;
             this._dialogService = dialogService;
             this._mapper = mapper;
-            this.ScanCommand = new wpfUtils(StartScan, CanStartScan);
-            this.SaveCommand = new wpfUtils(Save, CanSave);
-            this.CommitCommand = new wpfUtils(Commit, CanCommit);
-            this.CancelCommand = new wpfUtils(Cancel, CanCancel);
+            this.ScanCommand = new RelayCommand(StartScan, CanStartScan);
+            this.SaveCommand = new RelayCommand(Save, CanSave);
+            this.CommitCommand = new RelayCommand(Commit, CanCommit);
+            this.CancelCommand = new RelayCommand(Cancel, CanCancel);
             this.FilterCommand = new global::WpfUtils.Helpers.RelayCommand<List<Guid>>(Filtering, CanFiltering);
 
             // Registered on the shared global command, so the folder can be opened through
             // OpenTestFormFolderCommand.
-            scanner.OpenTestFormFolderCommand.RegisterCommand(new wpfUtils(OpenTestFormsFolder, null));
+            GlobalCommands.OpenTestFormFolderCommand.RegisterCommand(new RelayCommand(OpenTestFormsFolder, null));
 
             _scanManager.GetScanners();
         }
@@ -753,7 +748,7 @@ namespace Scanner.UI.Wizard.ViewModels
 
                 SetIsBusy("Подсчет статистики...");
 
-                ScanStatistic = _testScanStaTestScanService.GetStatistic(ExamInfo.Station, ExamInfo.CurrentExam,
+                ScanStatistic = _testScanService.GetStatistic(ExamInfo.Station, ExamInfo.CurrentExam,
                     scaned, blanks);
 
                 await ShowExistingScans();

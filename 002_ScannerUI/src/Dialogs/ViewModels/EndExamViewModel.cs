@@ -2,6 +2,7 @@ using Kim.Common.Configurations;
 using Kim.Common.Infrastructure.Enums;
 using Prism.Services.Dialogs;
 using Scanner.Engine.Core;
+using Scanner.Engine.Core.Auditory;
 using Scanner.Engine.Interfaces;
 using Scanner.WpfUtils.Resources;
 using System;
@@ -66,7 +67,7 @@ namespace Scanner.UI.Dialogs.ViewModels
             // A null Region is looked up as region 0.
             if (Scanner.Engine.Core.RegionSourceManager.GetSourceByRegion(Station.Region??0).ScanInAuditory)
             {
-                var auditory = await _examService.GetAuditoryAsync(Exam.Id, 7777);
+                var auditory = await _examService.GetAuditoryAsync(Exam.Id, AuditoryCodes.Staff);
                 var notifications = _notificationService.GetNotifications(auditory, Exam.Subject);
                 // All() is true for an empty list, so having no notifications allows the standard
                 // reason.

@@ -3,6 +3,7 @@ using Kim.Common.Infrastructure;
 using Kim.Common.Infrastructure.Enums;
 using Microsoft.WindowsAPICodePack.Dialogs;
 using Prism.Services.Dialogs;
+using Scanner.Engine.Core.Auditory;
 using Scanner.Engine.Dto;
 using Scanner.UI.Core;
 using Scanner.UI.Dto;
@@ -141,7 +142,7 @@ namespace Scanner.UI.Dialogs.ViewModels
             // Each room package is paired with the path of its file so that the row can show the
             // file name. Rooms coded 7777 or below 1 are left out.
             var result2 = dataPackages.SelectMany(x => x.Value.Auditorium.OfType<AuditoryPackage>(), (x, v) => new { Key = x.Key, v = v })
-                                .Where(x => x.v.AuditoryCode != 7777 && x.v.AuditoryCode > 0)
+                                .Where(x => x.v.AuditoryCode != AuditoryCodes.Staff && x.v.AuditoryCode > 0)
                                 .Select(x => new VerificationAuditoriumItem()
                                 {
                                     AuditoriumCode = x.v.AuditoryCode,

@@ -144,9 +144,9 @@ namespace Scanner.UI.Wizard.ViewModels
         private bool CanSetComment()
         {
             // A page qualifies only when its flags other than Ignored are non-empty and all fall
-            // inside the mask built from 103. An Ignored mark alone neither qualifies nor
-            // disqualifies a page.
-            var badFormat = (BadFormatType)103;
+            // inside BadScanSequence. An Ignored mark alone neither qualifies nor disqualifies a
+            // page.
+            var badFormat = BadFormatType.BadScanSequence;
             
             return ImageListViewModel?.SelectedItems?.OfType<ImageItemViewModel>()
                 .Any(s => (s.BadFormat & ~BadFormatType.Ignored) != 0

@@ -20,6 +20,7 @@ using Prism.Regions;
 using Prism.Services.Dialogs;
 using Scanner.Engine;
 using Scanner.Engine.Core;
+using Scanner.Engine.Core.Auditory;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Enums;
 using Scanner.Engine.Exceptions;
@@ -892,7 +893,7 @@ namespace Scanner.UI.Wizard.ViewModels
                 if (ex is CalibrationSheetNotCompletedException) return false;
                 // For auditory code 7777, any error other than WrongCalibrationSheetException is
                 // shown directly, without offering the calibration dialog.
-                if (!(ex is WrongCalibrationSheetException) && ExamInfo.CurrentAuditory.Code == 7777)
+                if (!(ex is WrongCalibrationSheetException) && ExamInfo.CurrentAuditory.Code == AuditoryCodes.Staff)
                 {
                     ShowError(ex);
                     ScannerCalibrated = false;
@@ -1078,7 +1079,7 @@ namespace Scanner.UI.Wizard.ViewModels
                     // Otherwise the current auditory is reloaded.
                     if (ExamInfo.CurrentAuditory == null)
                         ExamInfo.CurrentAuditory =
-                            await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, 7777);
+                            await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, AuditoryCodes.Staff);
                     else
                         ExamInfo.CurrentAuditory =
                             await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, ExamInfo.CurrentAuditory.Id);
@@ -1176,7 +1177,7 @@ namespace Scanner.UI.Wizard.ViewModels
                         SelectAuditory();
                         return;
                     }
-                    ExamInfo.CurrentAuditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, 7777);
+                    ExamInfo.CurrentAuditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, AuditoryCodes.Staff);
                 }
                 UpdateCalibrationState();
                 RefreshStatisticPanel();

@@ -11,6 +11,7 @@ using Kim.Crypto.Interfaces;
 using Kim.Crypto.UI;
 using Prism.Regions;
 using Prism.Services.Dialogs;
+using Scanner.Engine.Core.Auditory;
 using Scanner.Engine.Dto;
 using Scanner.Engine.Enums;
 using Scanner.Engine.Exceptions;
@@ -320,7 +321,7 @@ namespace Scanner.UI.Wizard.ViewModels
             {
                 SetIsBusy("Калибровка сканера...");
 
-                var auditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, 10000);
+                var auditory = await ExamService.GetAuditoryAsync(ExamInfo.CurrentExam.Id, AuditoryCodes.Test);
                 var scannerProfileName = _scanManager.GetScannerProfileName(CheckList.ScannerName, ExamInfo.CurrentExam, auditory);
                 _scanManager.StartTestScan(ExamInfo.Station, ExamInfo.CurrentExam, auditory, CheckList.ScannerName, scannerProfileName, false);
 

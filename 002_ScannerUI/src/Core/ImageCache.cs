@@ -21,7 +21,7 @@ namespace Scanner.UI.Core
         /// <summary>
         /// Backing field of CurrentDetailSize. Both sizes are static and shared by every instance.
         /// </summary>
-        private static Size hw;
+        private static Size _currentDetailSize;
 
         private readonly IMapper _mapper;
 
@@ -62,7 +62,7 @@ namespace Scanner.UI.Core
 
         public static Size CurrentPreviewSize { get; set; } = ScanConstants.PreviewSize;
 
-        public static Size CurrentDetailSize { get => hw; set => hw = value; }
+        public static Size CurrentDetailSize { get => _currentDetailSize; set => _currentDetailSize = value; }
 
         public static Dictionary<string, Statistic> Filters { get; set; }
 
@@ -84,8 +84,8 @@ namespace Scanner.UI.Core
 
             var list = await Task.Factory.StartNew(() =>
             {
-                var _images = _mapper.Map<List<ImageItemViewModel>>(filtered);
-                Parallel.ForEach(_images, item =>
+                var images = _mapper.Map<List<ImageItemViewModel>>(filtered);
+                Parallel.ForEach(images, item =>
                 {
                     // Throws if no filtered scan has the item's ScanKey. With duplicate Ids the
                     // first scan wins.
@@ -98,7 +98,7 @@ namespace Scanner.UI.Core
                     item.Width = CurrentPreviewSize.Width;
                 });
 
-                return _images;
+                return images;
             });
             // Assigned after the await, on the caller's context, replacing the previous
             // collection.

@@ -126,7 +126,7 @@ namespace Scanner.UI.Dialogs.ViewModels
             var hwnd = GetHandle();
             var tokenResult = _logInFormService.ShowDialog(false, hwnd, true);
 
-            var r = tokenResult.State != CheckTokenState.OK ? new CheckItem()
+            TokenCheckResult = tokenResult.State != CheckTokenState.OK ? new CheckItem()
             {
                 Result = CheckRuleResult.Warning,
                 Message = AccessToken.NeedRefreshTokenMsg
@@ -136,7 +136,6 @@ namespace Scanner.UI.Dialogs.ViewModels
                 Result = CheckRuleResult.OK,
                 Message = AccessToken.TokenChecked
             };
-            TokenCheckResult = r;
         }
 
         public CheckItem TokenCheckResult

@@ -141,7 +141,7 @@ namespace Scanner.UI.Dialogs.ViewModels
 
             // Each room package is paired with the path of its file so that the row can show the
             // file name. Rooms coded 7777 or below 1 are left out.
-            var result2 = dataPackages.SelectMany(x => x.Value.Auditorium.OfType<AuditoryPackage>(), (x, v) => new { Key = x.Key, v = v })
+            var items = dataPackages.SelectMany(x => x.Value.Auditorium.OfType<AuditoryPackage>(), (x, v) => new { Key = x.Key, v = v })
                                 .Where(x => x.v.AuditoryCode != AuditoryCodes.Staff && x.v.AuditoryCode > 0)
                                 .Select(x => new VerificationAuditoriumItem()
                                 {
@@ -163,7 +163,7 @@ namespace Scanner.UI.Dialogs.ViewModels
 
 
 
-            Items = result2;
+            Items = items;
         }
 
         /// <summary>

@@ -390,7 +390,7 @@ namespace Scanner.UI.Wizard.ViewModels
                         new List<ImageItemViewModel>();
             // Each selected item must be allowed for the current subject and must not already
             // carry its code.
-            return items.Any() && items.Any() && items.All(s => s.IsAllowedForSubject(ExamInfo.CurrentSubject) && s.SubjectCode != ExamInfo.CurrentSubject.Code);
+            return items.Any() && items.All(s => s.IsAllowedForSubject(ExamInfo.CurrentSubject) && s.SubjectCode != ExamInfo.CurrentSubject.Code);
         }
 
         private async void SetCurrentSubject()
@@ -853,9 +853,9 @@ namespace Scanner.UI.Wizard.ViewModels
         private async Task ChangeAuditoryInfoCallback(IDialogResult r)
         {
             if (r.Result != ButtonResult.OK) return;
-            var result = r.Parameters.GetValue<Auditory>("auditory");
-            result.ExportDateTime = null;
-            ExamInfo.CurrentAuditory = await ExamService.AddOrUpdateAuditory(result);
+            var auditory = r.Parameters.GetValue<Auditory>("auditory");
+            auditory.ExportDateTime = null;
+            ExamInfo.CurrentAuditory = await ExamService.AddOrUpdateAuditory(auditory);
             RefreshStatisticPanel();
         }
 

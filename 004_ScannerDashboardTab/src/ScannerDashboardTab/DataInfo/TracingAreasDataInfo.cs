@@ -71,14 +71,14 @@ namespace ScannerDashboardTab.DataInfo
                 }
                 else
                 {
-                    TracingLevels temp_TracingLevel;
-                    if (TracingAreas.TryGetValue(_SelectedArea, out temp_TracingLevel) == false)
+                    TracingLevels TracingLevel;
+                    if (TracingAreas.TryGetValue(_SelectedArea, out TracingLevel) == false)
                     {
                         return false;
                     }
                     else
                     {
-                        return temp_TracingLevel == TracingLevels.Verbose;
+                        return TracingLevel == TracingLevels.Verbose;
                     }
                 }
             }
@@ -104,14 +104,14 @@ namespace ScannerDashboardTab.DataInfo
                 }
                 else
                 {
-                    TracingLevels temp_TracingLevel;
-                    if (TracingAreas.TryGetValue(_SelectedArea, out temp_TracingLevel) == false)
+                    TracingLevels TracingLevel;
+                    if (TracingAreas.TryGetValue(_SelectedArea, out TracingLevel) == false)
                     {
                         return false;
                     }
                     else
                     {
-                        return temp_TracingLevel == TracingLevels.Info;
+                        return TracingLevel == TracingLevels.Info;
                     }
                 }
 
@@ -135,14 +135,14 @@ namespace ScannerDashboardTab.DataInfo
                 }
                 else
                 {
-                    TracingLevels temp_TracingLevel;
-                    if (TracingAreas.TryGetValue(_SelectedArea, out temp_TracingLevel) == false)
+                    TracingLevels TracingLevel;
+                    if (TracingAreas.TryGetValue(_SelectedArea, out TracingLevel) == false)
                     {
                         return false;
                     }
                     else
                     {
-                        return temp_TracingLevel == TracingLevels.Warning;
+                        return TracingLevel == TracingLevels.Warning;
                     }
                 }
             }
@@ -165,14 +165,14 @@ namespace ScannerDashboardTab.DataInfo
                 }
                 else
                 {
-                    TracingLevels temp_TracingLevel;
-                    if (TracingAreas.TryGetValue(_SelectedArea, out temp_TracingLevel) == false)
+                    TracingLevels TracingLevel;
+                    if (TracingAreas.TryGetValue(_SelectedArea, out TracingLevel) == false)
                     {
                         return false;
                     }
                     else
                     {
-                        return temp_TracingLevel == TracingLevels.Error;
+                        return TracingLevel == TracingLevels.Error;
                     }
                 }
             }
